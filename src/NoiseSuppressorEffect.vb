@@ -133,6 +133,7 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
     End Sub
 
     Public Sub Reset() Implements IAudioEffect.Reset
+        If _state IsNot Nothing Then _state.Dispose() : _state = New RNNoiseNative.State()
         _frameFill = 0
         _vad = 0.0F
         _up?.Reset()
