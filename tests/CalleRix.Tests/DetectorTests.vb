@@ -9,7 +9,7 @@ Public Class DetectorTests
         yin.Configure(48000, 60, 1000, 40)
         Assert.Equal(0.0, yin.Detect())
         For Each x In Tone(220, 48000, 4096) : yin.Push(x) : Next
-        Assert.InRange(yin.Detect(), 219.0, 221.0)
+        Assert.InRange(yin.Detect(), 219.9, 220.1)
     End Sub
 
     <Theory>
