@@ -265,8 +265,8 @@ Public Class PhaserEffect
             Next
 
             ' Wet/dry mix
-            left(i) = dryAmt * inL + _mix * yL
-            If right IsNot Nothing Then right(i) = dryAmt * inR + _mix * yR
+            left(i) = dryAmt * left(i) + _mix * yL
+            If right IsNot Nothing Then right(i) = dryAmt * right(i) + _mix * yR
 
             ' LFO phase advance
             _lfoPhase += _lfoInc
