@@ -413,9 +413,9 @@ Friend Partial Class VstPluginHost
         Dim allMethods = t.GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
         AddDebug("Commands method count: " & allMethods.Length)
 
-        For Each ms In allMethods
-            If ms.Name.Contains("Parameter") OrElse ms.Name.EndsWith("ProcessReplacing") OrElse ms.Name.EndsWith("SetSampleRate") Then
-                AddDebug("Method sig: " & ms.Name & " (" & String.Join(",", ms.GetParameters().Select(Function(p) p.ParameterType.Name)) & ") -> " & ms.ReturnType.Name)
+        For Each m In allMethods
+            If m.Name.Contains("Parameter") OrElse m.Name.EndsWith("ProcessReplacing") OrElse m.Name.EndsWith("SetSampleRate") Then
+                AddDebug("Method sig: " & m.Name & " (" & String.Join(",", m.GetParameters().Select(Function(p) p.ParameterType.Name)) & ") -> " & m.ReturnType.Name)
             End If
         Next
 
