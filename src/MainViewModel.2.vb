@@ -7,6 +7,8 @@ Imports System.Windows
 
 Partial Public Class MainViewModel
 
+    Private _loadingSettings As Boolean
+
     ''' <summary>
     ''' A missing, unreadable or unparseable file leaves every default in place.
     ''' </summary>
@@ -156,6 +158,9 @@ Partial Public Class MainViewModel
         End Try
     End Sub
 
+    Private _firstRunCompleted As Boolean
+    Private _autoStartOnLaunch As Boolean
+
     Public Property FirstRunCompleted As Boolean
         Get
             Return _firstRunCompleted
@@ -209,7 +214,7 @@ Partial Public Class MainViewModel
     End Property
 
 
-    Public ReadOnly Property Denoiser As NoiseSuppressorEffect
+    Public ReadOnly Property Denoiser As New NoiseSuppressorEffect() With {.Bypassed = True}
 
     Public ReadOnly Property NoiseRemovalAvailable As Boolean
         Get
@@ -284,6 +289,23 @@ Partial Public Class MainViewModel
     End Function
 
     ''' <summary>
+    ''' The settings each effect type leans on the vocal with; a compressor ratio scales as Ratio.
+    ''' </summary>
+    Private Shared ReadOnly IntensityRules As New Dictionary(Of Type, ([Property] As String, Kind As ScaleKind)()) From {
+        {GetType(EqualizerEffect), {("LowGainDb", ScaleKind.Linear), ("MidGainDb", ScaleKind.Linear), ("HighGainDb", ScaleKind.Linear)}},
+        {GetType(CompressorEffect), {("Ratio", ScaleKind.Ratio), ("MakeupDb", ScaleKind.Linear)}},
+        {GetType(AutoTuneEffect), {("Amount", ScaleKind.Linear)}},
+        {GetType(DistortionEffect), {("Mix", ScaleKind.Linear)}},
+        {GetType(VocoderEffect), {("Mix", ScaleKind.Linear)}},
+        {GetType(DoublerEffect), {("Wet", ScaleKind.Linear)}},
+        {GetType(PhaserEffect), {("Mix", ScaleKind.Linear)}},
+        {GetType(ChorusEffect), {("Wet", ScaleKind.Linear)}},
+        {GetType(TremoloEffect), {("Mix", ScaleKind.Linear)}},
+        {GetType(DelayEffect), {("Wet", ScaleKind.Linear)}},
+        {GetType(ReverbEffect), {("Wet", ScaleKind.Linear)}}
+    }
+
+    ''' <summary>
     ''' Use True when the effects already hold values scaled by _intensity, such as a restored
     ''' chain, and their bases are recovered by unscaling. Use False when they hold base values,
     ''' which are then scaled right away.
@@ -336,7 +358,47 @@ Partial Public Class MainViewModel
     End Sub
 
 
-    Public ReadOnly Property PresetTiles As ObservableCollection(Of PresetTile)
+    Public ReadOnly Property PresetTiles As New ObservableCollection(Of PresetTile)()
+
+    Private Shared ReadOnly PresetInfo As New Dictionary(Of String, (Category As String, Description As String)) From {
+        {"All Effects (Neutral)", ("Basics", "Every effect in the chain, all bypassed: a blank slate for your own sound.")},
+        {"All Effects (Neutral - Light)", ("Basics", "The blank slate with a lighter phaser for slower PCs.")},
+        {DefaultFreePreset, ("Speech", "Gentle clean-up: low cut, a little air, light compression and a small room.")},
+        {"Streamer Talk", ("Speech", "Noise gate, presence and firm compression for talking on stream.")},
+        {"Podcast / Clean Vocal", ("Speech", "Clean, even speech with soft de-essing and a hint of room.")},
+        {"ASMR Whisper", ("Speech", "Close, airy whisper lifted by gentle compression.")},
+        {"Broadcast Radio", ("Speech", "Dense, hard-compressed radio voice with a narrow top.")},
+        {"Acoustic Warm", ("Singing", "Warm, natural vocal in a small room for acoustic sets.")},
+        {"Jazz Lounge", ("Singing", "Round, lightly saturated vocal in a dark club room.")},
+        {"Pop Vocal Tight", ("Singing", "Bright, tight pop vocal with chorus, ping-pong delay and reverb.")},
+        {"Bedroom Pop Airy", ("Singing", "Airy, doubled vocal with a soft chorus and a lush room.")},
+        {"K-Pop Shine", ("Singing", "Polished, tuned and doubled vocal with a glossy top.")},
+        {"R&B Smooth", ("Singing", "Smooth, lightly tuned vocal with a soft ping-pong delay.")},
+        {"Soul Plate", ("Singing", "Warm vocal with a touch of grit on a vintage plate.")},
+        {"Country Bright", ("Singing", "Bright vocal with a short slapback and a small room.")},
+        {"EDM Lead", ("Singing", "Tuned, saturated lead with wide chorus and delay.")},
+        {"Rap Vocal Punch", ("Rap & Rock", "Punchy, up-front rap vocal with a little grit.")},
+        {"Rock Vocal", ("Rap & Rock", "Driven rock vocal with midrange bite.")},
+        {"Punk Garage", ("Rap & Rock", "Raw, distorted shout with a short slap.")},
+        {"Nasal Alt-Rock", ("Rap & Rock", "Nasal, pushed midrange with a wide double.")},
+        {"Grunge Raw Room", ("Rap & Rock", "Dirty, loose vocal in a raw room.")},
+        {"Gravel Arena Rock", ("Rap & Rock", "Gritty, doubled vocal made for big rooms.")},
+        {"Doubled Metal Wail", ("Rap & Rock", "Wide, doubled metal vocal in a big room.")},
+        {"Industrial Shout", ("Rap & Rock", "Harsh, distorted shout with a narrow band.")},
+        {"Metal Core", ("Rap & Rock", "Hard-clipped, aggressive scream.")},
+        {"Hard-Tuned R&B", ("Tuned", "Hard, instant pitch snap on a smooth R&B vocal.")},
+        {"Hard-Tuned Dance Hook", ("Tuned", "Hard-tuned hook with chorus and a beat-synced delay.")},
+        {"Trap Adlibs", ("Tuned", "Fully tuned adlibs with long ping-pong delays.")},
+        {"Robot Whisper", ("Tuned", "Hard-tuned, vocoded robot voice.")},
+        {"Ballad Hall", ("Space", "Soft vocal in a long concert hall.")},
+        {"Choir Ambient", ("Space", "Gentle chorus in a large ambient room.")},
+        {"Cathedral", ("Space", "Huge, long cathedral reverb.")},
+        {"Stadium Anthem", ("Space", "Big, doubled vocal in a stadium.")},
+        {"Dream Echo", ("Space", "Long echoes and a dreamy wash.")},
+        {"LoFi Vintage", ("Lo-Fi & FX", "Dull, warbly vintage tape vocal.")},
+        {"Lo-Fi Phone", ("Lo-Fi & FX", "Thin telephone band with crunch.")},
+        {"Megaphone", ("Lo-Fi & FX", "Distorted, narrow megaphone.")}
+    }
 
     Private Sub BuildPresetTiles()
         PresetTiles.Clear()
@@ -348,7 +410,7 @@ Partial Public Class MainViewModel
     End Sub
 
 
-    Public ReadOnly Property Pedals As ObservableCollection(Of PedalSlot)
+    Public ReadOnly Property Pedals As New ObservableCollection(Of PedalSlot)()
 
     Private Sub InitPedals()
         ' Six fixed slots, indexes 0 to 5. Saved pedals beyond these are not restored.
@@ -412,7 +474,7 @@ Partial Public Class MainViewModel
     End Property
 
 
-    Public ReadOnly Property MonitorDevices As ObservableCollection(Of DeviceInfo)
+    Public ReadOnly Property MonitorDevices As New ObservableCollection(Of DeviceInfo)()
 
     Private Sub SyncMonitorDevices()
         Dim keepId = _selectedMonitorDevice?.Id
@@ -445,9 +507,12 @@ Partial Public Class MainViewModel
     End Property
 
 
-    ReadOnly Property KeyNames As String()
+    ''' <summary>
+    ''' Twelve pitch classes starting at C, so indexes run 0..11.
+    ''' </summary>
+    ReadOnly Property KeyNames As String() = {"C", "C#", "D", "D#", "E", "F", "F#", "G", "G#", "A", "A#", "B"}
 
-    ReadOnly Property ScaleNames As String()
+    ReadOnly Property ScaleNames As String() = {"Major", "Minor", "Chromatic"}
 
 
     Private Function AutoTunes() As IEnumerable(Of AutoTuneEffect)
@@ -567,6 +632,11 @@ Partial Public Class MainViewModel
     End Property
 
 
+    ''' <summary>
+    ''' Name parts of the virtual cables' playback endpoints.
+    ''' </summary>
+    Private Shared ReadOnly VirtualCableHints As String() = {"CABLE Input", "Voicemeeter"}
+
     Public Function FindVirtualCable() As DeviceInfo
         ' Hints are tried in list order, so an earlier hint wins even if its device comes later in
         ' the list.
@@ -623,6 +693,18 @@ Partial Public Class MainViewModel
     End Sub
 
 
+    ''' <summary>
+    ''' One pitch estimate every 20 ms; each one held steadily weighs its 20 ms. A held note
+    ''' changes by less than half a semitone from one estimate to the next.
+    ''' </summary>
+    Private Const KeyHopSeconds As Double = 0.02
+    Private Const StableCents As Double = 50.0
+    Private _keyListening As Boolean
+    Private _keyPitch As YinPitchDetector
+    Private _keyPitchRate As Integer
+    Private _keyHopSamples As Integer
+    Private _keySinceHop As Integer
+    Private _keyLastF0 As Double
     Private _keyDetectStatus As String
 
     Public ReadOnly Property IsKeyListening As Boolean
@@ -712,6 +794,10 @@ Partial Public Class MainViewModel
             Return AppLicense.BadgeText()
         End Get
     End Property
+
+    Private Shared ReadOnly FreePresets As New HashSet(Of String) From {DefaultFreePreset, "Streamer Talk", "Podcast / Clean Vocal"}
+    Private _lastIsPro As Boolean
+    Private _licenseTimer As System.Windows.Threading.DispatcherTimer
 
     Public Shared Function IsFreePreset(key As String) As Boolean
         Return key IsNot Nothing AndAlso FreePresets.Contains(key)

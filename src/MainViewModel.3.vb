@@ -102,9 +102,18 @@ Partial Public Class MainViewModel
     ' ==================================================================
     ' MIDI (Pro)
     ' ==================================================================
-    Public ReadOnly Property MidiDevices As ObservableCollection(Of String)
+    Public ReadOnly Property MidiDevices As New ObservableCollection(Of String)()
 
-    Public ReadOnly Property MidiBindings As ObservableCollection(Of MidiActionBinding)
+    Public ReadOnly Property MidiBindings As New ObservableCollection(Of MidiActionBinding)()
+
+    ' Saved by name, so they must not start with "Pedal" (ShutdownMidi's LED filter).
+    Private Const MidiActionNext As String = "NextPedal"
+    Private Const MidiActionPrevious As String = "PreviousPedal"
+    Private _preferredMidiDevice As String
+    Private _midiError As String
+    Private _reconnectTimer As DispatcherTimer
+    Private _learnTimer As DispatcherTimer
+    Private _learning As MidiActionBinding
 
     ' Fixed 6 pedals: Pedal1 .. Pedal6
     Private Shared Function PedalAction(index As Integer) As String
@@ -450,7 +459,7 @@ Partial Public Class MainViewModel
         SendPedalFeedback()
     End Sub
 
-    Public ReadOnly Property MidiOutputChoices As ObservableCollection(Of String)
+    Public ReadOnly Property MidiOutputChoices As New ObservableCollection(Of String)()
 
     Public Property MidiOutputChoice As String
         Get

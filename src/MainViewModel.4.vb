@@ -13,42 +13,31 @@ Partial Public Class MainViewModel
     Private _scratchML As Single() = Array.Empty(Of Single)()
     Private _scratchMR As Single() = Array.Empty(Of Single)()
     Private _isSimpleMode As Boolean = True
-    Private _Denoiser As New NoiseSuppressorEffect() With {.Bypassed = True}
     Private ReadOnly _intensityTargets As New List(Of IntensityTarget)()
     Private _intensity As Single = 1.0F
     Private _appliedIntensity As Single = 1.0F
-    Private _PresetTiles As New ObjectModel.ObservableCollection(Of PresetTile)()
-    Private _Pedals As New ObjectModel.ObservableCollection(Of PedalSlot)()
-    Private _MonitorDevices As New ObjectModel.ObservableCollection(Of DeviceInfo)()
     ''' <summary>
     ''' A Nothing Id stands for the Off entry in the monitor device list.
     ''' </summary>
     Private ReadOnly _monitorOff As New DeviceInfo() With {.Id = Nothing, .Name = "Off"}
-    ''' <summary>
-    ''' Twelve pitch classes starting at C, so indexes run 0..11.
-    ''' </summary>
-    Private _KeyNames As String() = {"C", "C#", "D", "D#", "E", "F", "F#", "G", "G#", "A", "A#", "B"}
-    Private _ScaleNames As String() = {"Major", "Minor", "Chromatic"}
     Private Const KeyListenSeconds As Integer = 20
     Private ReadOnly _keyDetector As New KeyDetector(KeyDetector.Source.Melody)
     Public Const DefaultFreePreset As String = "Natural Polish"
     Public Const MidiNoDevice As String = "None"
     Private Const LearnTimeoutSeconds As Integer = 15
     Private ReadOnly _midi As New MidiFootController()
-    Private _MidiDevices As New ObjectModel.ObservableCollection(Of String)()
-    Private _MidiBindings As New ObjectModel.ObservableCollection(Of MidiActionBinding)()
     Private _selectedMidiDevice As String = MidiNoDevice
     Private ReadOnly _ccLastValue As New Dictionary(Of Integer, Integer)()
     Private ReadOnly _ccLastHigh As New Dictionary(Of Integer, DateTime)()
     Public Const MidiOutAuto As String = "Auto (same as controller)"
     Public Const MidiOutNone As String = "Off"
-    Private _MidiOutputChoices As New ObjectModel.ObservableCollection(Of String)()
     Private _midiOutputChoice As String = MidiOutAuto
 
     Private ReadOnly _engine As AudioEngine
 
     Private _selectedInputDevice As DeviceInfo
     Private _selectedOutputDevice As DeviceInfo
+    Private _selectedMonitorDevice As DeviceInfo
 
     Private _mmEnum As MMDeviceEnumerator
     Private _hotplug As DeviceNotificationProxy
@@ -60,6 +49,8 @@ Partial Public Class MainViewModel
     Private _qualityPreset As String = "Balanced"
     Private _batchQualityUpdate As Boolean = False
     Private _wasapiExclusive As Boolean = False
+    Private _useAsio As Boolean
+    Private _selectedAsioDriver As String
     Private _suspendUiRefresh As Boolean = False
 
     Private ReadOnly _waveTimer As DispatcherTimer

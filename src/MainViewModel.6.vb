@@ -92,6 +92,12 @@ Partial Public Class MainViewModel
         OnPropertyChanged(NameOf(NWavesVersion))
     End Sub
 
+    Private _isRunning As Boolean
+    Private _leftRms, _rightRms, _leftPeak, _rightPeak As Single
+    Private _cpuMs As Double
+    Private _inputWave, _outputWave As Single()
+    Private _lastLatencySummary As String
+
     Private Sub OnWaveTimerTick(sender As Object, e As EventArgs)
         If _isRunning AndAlso Not _suspendUiRefresh Then
             OnPropertyChanged(NameOf(InputWave))
@@ -113,6 +119,7 @@ Partial Public Class MainViewModel
                                    LeftPeak = e.LeftPeak
                                    RightPeak = e.RightPeak
                                    CpuMs = e.CpuMs
+                                   UpdateLevelMeters(e.InputPeak)
                                End Sub
         ' With no WPF Application, the update runs at once on the caller's thread.
         If System.Windows.Application.Current IsNot Nothing Then
@@ -491,6 +498,19 @@ Partial Public Class MainViewModel
         RefreshDevices()
     End Sub
 
+    Private _recordingFileName As String
+    Public Property RecordingFileName As String
+        Get
+            Return _recordingFileName
+        End Get
+        Private Set(value As String)
+            If _recordingFileName <> value Then
+                _recordingFileName = value
+                OnPropertyChanged(NameOf(RecordingFileName))
+            End If
+        End Set
+    End Property
+
     Private Sub OnPreRecordingError(message As String)
         _preFailed = True   ' one-shot: don't re-arm against a broken device
         Try : _preRec.Stop() : Catch : End Try
@@ -610,6 +630,11 @@ Partial Public Class MainViewModel
             Next
         End If
     End Sub
+
+    ''' <summary>
+    ''' Name and Bypassed are saved beside Parameters; an open plug-in editor is view state.
+    ''' </summary>
+    Private Shared ReadOnly _excludedPresetProps As New HashSet(Of String) From {"Name", "Bypassed", "EditorVisible"}
 
     Private Shared Iterator Function GetPresetProperties(t As Type) As IEnumerable(Of PropertyInfo)
         For Each p In t.GetProperties(BindingFlags.Instance Or BindingFlags.Public)

@@ -193,6 +193,8 @@ Partial Public Class MainViewModel
     End Class
 
     ' ---- Input calibration ---------------------------------------------
+    Private _calibrating As Boolean
+    Private _calibrationMax As Single
     ' Listens for the given time, then sets the input gain so the loudest
     ' peak lands at -6 dB. Returns Nothing when nothing was heard.
     Public Async Function CalibrateInputAsync(seconds As Double) As Task(Of Double?)
