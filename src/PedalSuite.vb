@@ -175,8 +175,19 @@ Public Class MidiActionBinding
             Raise("IsLearning")
             ' BindingText shows the learning prompt, so it changes together with IsLearning.
             Raise("BindingText")
+            Raise("LearnButtonText")
         End Set
     End Property
+
+    ''' <summary>The Learn button toggles, so while armed it offers to cancel.</summary>
+    Public ReadOnly Property LearnButtonText As String
+        Get
+            Return If(_isLearning, "Cancel", "Learn")
+        End Get
+    End Property
+
+    ''' <summary>Stays True while armed too: a second click on the armed row cancels learning.</summary>
+    Public ReadOnly Property LearnEnabled As Boolean = True
 
     Public Sub Assign(kind As MidiTriggerKind, channel As Integer, number As Integer)
         _hasBinding = True
