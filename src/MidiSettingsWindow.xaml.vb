@@ -56,6 +56,15 @@ Public Class MidiSettingsWindow
         _vm.ResetMidiBindingsToDefault(True)
     End Sub
 
+    ''' <summary>Esc cancels learning, as the window's text says.</summary>
+    Protected Overrides Sub OnPreviewKeyDown(e As Input.KeyEventArgs)
+        If e.Key = Input.Key.Escape AndAlso _vm.IsMidiLearning Then
+            _vm.CancelMidiLearn()
+            e.Handled = True
+        End If
+        MyBase.OnPreviewKeyDown(e)
+    End Sub
+
     Private Sub Close_Click(sender As Object, e As RoutedEventArgs)
         Me.Close()
     End Sub
