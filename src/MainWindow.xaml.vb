@@ -130,12 +130,14 @@ Partial Public Class MainWindow
 
         Dim vst = TryCast(item.Effect, VstEffect)
         If vst IsNot Nothing Then
-            Dim editorButton As New Button With {.Content = "Open editor", .HorizontalAlignment = HorizontalAlignment.Left,
-                                                 .IsEnabled = vst.HasEditor, .Tag = vst}
+            ' The plug-in loads when audio starts, so both follow the effect's own notifications.
+            Dim editorButton As New Button With {.Content = "Open editor", .HorizontalAlignment = HorizontalAlignment.Left, .Tag = vst}
+            editorButton.SetBinding(Button.IsEnabledProperty, New Binding("HasEditor") With {.Source = vst})
             AddHandler editorButton.Click, AddressOf OpenVstEditor_Click
             panel.Children.Add(editorButton)
-            panel.Children.Add(New ItemsControl With {.ItemsSource = vst.Parameters,
-                                                      .ItemTemplate = DirectCast(FindResource("VstParameterTemplate"), DataTemplate)})
+            Dim parameters As New ItemsControl With {.ItemTemplate = DirectCast(FindResource("VstParameterTemplate"), DataTemplate)}
+            parameters.SetBinding(ItemsControl.ItemsSourceProperty, New Binding("Parameters") With {.Source = vst})
+            panel.Children.Add(parameters)
             Return
         End If
 
