@@ -795,7 +795,7 @@ Partial Public Class MainViewModel
         End Get
     End Property
 
-    Private Shared ReadOnly FreePresets As New HashSet(Of String) From {DefaultFreePreset, "Streamer Talk", "Podcast / Clean Vocal"}
+    Private Shared ReadOnly FreePresets As New HashSet(Of String) From {DefaultFreePreset}
     Private _lastIsPro As Boolean
     Private _licenseTimer As System.Windows.Threading.DispatcherTimer
 
