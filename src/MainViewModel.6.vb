@@ -636,7 +636,7 @@ Partial Public Class MainViewModel
     ''' </summary>
     Private Shared ReadOnly _excludedPresetProps As New HashSet(Of String) From {"Name", "Bypassed", "EditorVisible"}
 
-    Private Shared Iterator Function GetPresetProperties(t As Type) As IEnumerable(Of PropertyInfo)
+    Friend Shared Iterator Function GetPresetProperties(t As Type) As IEnumerable(Of PropertyInfo)
         For Each p In t.GetProperties(BindingFlags.Instance Or BindingFlags.Public)
             ' Only public, settable, non-indexed properties of scalar, string or enum type are
             ' saved, minus names in _excludedPresetProps.

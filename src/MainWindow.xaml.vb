@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Data
@@ -141,8 +140,8 @@ Partial Public Class MainWindow
             Return
         End If
 
-        For Each p In item.Effect.GetType().GetProperties(BindingFlags.Instance Or BindingFlags.Public)
-            If p.GetSetMethod() Is Nothing OrElse p.GetIndexParameters().Length > 0 OrElse p.Name = "Name" OrElse p.Name = "Bypassed" Then Continue For
+        ' The settings a preset saves are the effect's own settings.
+        For Each p In MainViewModel.GetPresetProperties(item.Effect.GetType())
             Dim editor As FrameworkElement
             Dim target As DependencyProperty
             If p.PropertyType Is GetType(Boolean) Then
@@ -151,12 +150,9 @@ Partial Public Class MainWindow
             ElseIf p.PropertyType.IsEnum Then
                 editor = New ComboBox With {.ItemsSource = [Enum].GetValues(p.PropertyType)}
                 target = ComboBox.SelectedItemProperty
-            ElseIf p.PropertyType Is GetType(Single) OrElse p.PropertyType Is GetType(Double) OrElse
-                   p.PropertyType Is GetType(Integer) OrElse p.PropertyType Is GetType(String) Then
+            Else
                 editor = New TextBox()
                 target = TextBox.TextProperty
-            Else
-                Continue For
             End If
             editor.SetBinding(target, New Binding(p.Name) With {.Source = item.Effect, .Mode = BindingMode.TwoWay})
             Dim row As New DockPanel With {.Margin = New Thickness(0, 0, 0, 2)}
