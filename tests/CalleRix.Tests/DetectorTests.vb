@@ -1,14 +1,10 @@
 Public Class DetectorTests
-    Private Shared Function Tone(hz As Double, rate As Integer, count As Integer) As Single()
-        Return Enumerable.Range(0, count).Select(Function(i) CSng(0.5 * Math.Sin(2 * Math.PI * hz * i / rate))).ToArray()
-    End Function
-
     <Fact>
     Public Sub YinFindsThePitchOfAToneAndNoneInSilence()
         Dim yin As New YinPitchDetector()
         yin.Configure(48000, 60, 1000, 40)
         Assert.Equal(0.0, yin.Detect())
-        For Each x In Tone(220, 48000, 4096) : yin.Push(x) : Next
+        For Each x In Tone(220, 4096, 0.5F) : yin.Push(x) : Next
         Assert.InRange(yin.Detect(), 219.9, 220.1)
     End Sub
 
@@ -26,7 +22,7 @@ Public Class DetectorTests
         Dim rs As New SincResampler(48000, 44100)
         Dim output As New List(Of Single)
         Dim y As Single
-        For Each x In Tone(1000, 48000, 48000)
+        For Each x In Tone(1000, 48000, 0.5F)
             rs.Push(x)
             While rs.TryPull(y) : output.Add(y) : End While
         Next
