@@ -233,19 +233,24 @@ Partial Public Class MainViewModel
 
     Public Sub RefreshMidiDevices()
         Dim keep = _selectedMidiDevice
-        MidiDevices.Clear()
-        MidiDevices.Add(MidiNoDevice)
-        For Each n In MidiFootController.GetDeviceNames()
-            ' Skips duplicate device names.
-            If Not MidiDevices.Contains(n) Then MidiDevices.Add(n)
-        Next
-        ' The selected device vanished. The selection falls back to no device, but
-        ' _preferredMidiDevice is kept so the device can reconnect when it returns.
-        If Not MidiDevices.Contains(keep) Then
+        Dim names = MidiFootController.GetDeviceNames()
+        ' The selected device vanished. The selection falls back to no device before the list
+        ' changes, but _preferredMidiDevice is kept so the device can reconnect when it returns.
+        If keep <> MidiNoDevice AndAlso Not names.Contains(keep) Then
             _midi.Close()
             _selectedMidiDevice = MidiNoDevice
             OnPropertyChanged(NameOf(SelectedMidiDevice))
         End If
+        ' The list is updated in place, as RefreshDevices keeps its audio entries: a cleared list
+        ' would make the bound combo write Nothing into SelectedMidiDevice and close the device.
+        If MidiDevices.Count = 0 Then MidiDevices.Add(MidiNoDevice)
+        For i As Integer = MidiDevices.Count - 1 To 1 Step -1
+            If Not names.Contains(MidiDevices(i)) Then MidiDevices.RemoveAt(i)
+        Next
+        For Each n In names
+            ' Skips duplicate device names.
+            If Not MidiDevices.Contains(n) Then MidiDevices.Add(n)
+        Next
         ' Reconnect path: preferred intent is present now but the port is closed.
         ' Use the SelectedMidiDevice setter so its dedup logic honors "open it".
         If _preferredMidiDevice IsNot Nothing AndAlso Not _midi.IsOpen AndAlso MidiDevices.Contains(_preferredMidiDevice) Then
