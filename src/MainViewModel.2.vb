@@ -464,6 +464,7 @@ Partial Public Class MainViewModel
         Pedals(index).ChainJson = Nothing
         Pedals(index).Name = Nothing
         Pedals(index).IsActive = False
+        SendPedalFeedback()
         SaveSettings()
     End Sub
 
@@ -478,13 +479,16 @@ Partial Public Class MainViewModel
 
     Private Sub SyncMonitorDevices()
         Dim keepId = _selectedMonitorDevice?.Id
+        ' The field is set to off first, so the Nothing that the bound combo writes back when the
+        ' list is cleared finds no change and triggers no engine restart.
+        _selectedMonitorDevice = _monitorOff
         MonitorDevices.Clear()
         MonitorDevices.Add(_monitorOff)
         For Each d In OutputDevices
             MonitorDevices.Add(d)
         Next
         ' The selection is kept by Id across the refresh, or falls back to off. The field is set
-        ' directly so no engine restart is triggered.
+        ' directly, so this restores it without a restart either.
         Dim sel = If(keepId Is Nothing, Nothing, MonitorDevices.FirstOrDefault(Function(d) d.Id = keepId))
         _selectedMonitorDevice = If(sel, _monitorOff)
         OnPropertyChanged("SelectedMonitorDevice")
