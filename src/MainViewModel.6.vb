@@ -487,11 +487,11 @@ Partial Public Class MainViewModel
         RefreshDevices()
     End Sub
     Private Sub OnDeviceRemoved(id As String)
-        RefreshDevices()
-        ' The selection still holds the removed device after the refresh, so its Id can still be
-        ' compared with the removed id.
+        ' Compared before the refresh: its RemoveAt makes the bound combos write Nothing into the
+        ' selection, which then no longer holds the removed device.
         Dim affectsEngine = (SelectedInputDevice IsNot Nothing AndAlso SelectedInputDevice.Id = id) _
                          OrElse (SelectedOutputDevice IsNot Nothing AndAlso SelectedOutputDevice.Id = id)
+        RefreshDevices()
         If affectsEngine AndAlso IsRunning Then RestartEngine()
     End Sub
     Private Sub OnDeviceStateChanged(id As String, st As DeviceState)
