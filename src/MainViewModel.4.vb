@@ -509,6 +509,7 @@ Partial Public Class MainViewModel
         OnPropertyChanged("BufferSize")
         OnPropertyChanged("WasapiLatencyMs")
         OnPropertyChanged("SampleRate")
+        OnPropertyChanged("LatencySummary")
         _batchQualityUpdate = False
         EnsureEngineSettingsApplied()
     End Sub
