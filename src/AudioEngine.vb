@@ -224,8 +224,8 @@ Public Class AudioEngine
         For Each fx In _chain
             fx.Prepare(_config.SampleRate, frames, channels)
         Next
-        ' Each start gets a new generation number, and older simulated loops end on their next
-        ' pass. A restart therefore never runs two loops on the shared buffers.
+        ' Each start and each Stop gets a new generation number, and older simulated loops end on
+        ' their next pass. A restart therefore never runs two loops on the shared buffers.
         Dim generation = Threading.Interlocked.Increment(_simGeneration)
 
         Task.Run(
@@ -982,6 +982,7 @@ Public Class AudioEngine
         ' _running is cleared first so that callbacks arriving during cleanup, and the simulated
         ' loop, return early.
         _running = False
+        Threading.Interlocked.Increment(_simGeneration)
         CleanupDevices()
         _fade = Nothing
         _lPeak.Reset()
