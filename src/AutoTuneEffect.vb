@@ -291,13 +291,13 @@ Public Class AutoTuneEffect
 
     Public Sub Prepare(sampleRate As Integer, blockSize As Integer, channels As Integer) Implements IAudioEffect.Prepare
         _sampleRate = Math.Max(1, sampleRate)
+        _pendingReconfigure = False
         ConfigureDetection()
         Reset()
         If blockSize > 0 Then
             _dryL = New Single(blockSize - 1) {}
             If channels > 1 Then _dryR = New Single(blockSize - 1) {}
         End If
-        _pendingReconfigure = False
     End Sub
 
     Public Sub Reset() Implements IAudioEffect.Reset
@@ -321,8 +321,8 @@ Public Class AutoTuneEffect
     Public Sub Process(left As Single(), right As Single(), frames As Integer) Implements IAudioEffect.Process
         If Bypassed OrElse frames <= 0 OrElse left Is Nothing Then Return
         If _pendingReconfigure AndAlso _sampleRate > 0 Then
-            ConfigureDetection()
             _pendingReconfigure = False
+            ConfigureDetection()
         End If
 
         ' Dry copy is taken before the in-place shift overwrites the buffers. It is grown if a
@@ -422,7 +422,7 @@ Public Class AutoTuneEffect
             Dim dw As Single = 1.0F - w
             For i As Integer = 0 To frames - 1
                 left(i) = (left(i) * w) + (_dryL(i) * dw)
-                If right IsNot Nothing Then right(i) = (right(i) * w) + (_dryR(i) * dw)
+                If right IsNot Nothing AndAlso right IsNot left Then right(i) = (right(i) * w) + (_dryR(i) * dw)
             Next
         End If
     End Sub

@@ -138,7 +138,7 @@ Public Class CompressorEffect
          ' detection (stereo-linked)
          Dim x As Single = left(i)
          If right IsNot Nothing AndAlso right.Length > i Then
-            x = 0.5F * (x + right(i))
+            x = Math.Max(Math.Abs(x), Math.Abs(right(i)))
          End If
          Dim absx As Single = Math.Abs(x)
 
@@ -166,7 +166,7 @@ Public Class CompressorEffect
          ' apply gain + makeup
          Dim g As Single = gr * DbToLin(makeDb)
          left(i) *= g
-         If right IsNot Nothing AndAlso right.Length > i Then right(i) *= g
+         If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then right(i) *= g
       Next
 
       ' update meter (throttled at property level)

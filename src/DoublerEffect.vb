@@ -232,8 +232,8 @@ Public Class DoublerEffect : Implements IAudioEffect
         For v As Integer = 0 To nVoices - 1
             ' The angle is (1 ∓ spread) * pi/4. At Width 0 both voices sit at pi/4, so cos*sqrt2 =
             ' sin*sqrt2 = 1 and each channel gets unity. At Width 1, voice 0 gets gL = sqrt2, gR =
-            ' 0, and voice 1 the mirror image.
-            Dim theta As Double = ((If(v = 0, -spread, +spread) + 1.0) * Math.PI / 4.0)
+            ' 0, and voice 1 the mirror image. A single voice stays at pi/4, the centre.
+            Dim theta As Double = ((If(nVoices = 1, 0.0, If(v = 0, -spread, +spread)) + 1.0) * Math.PI / 4.0)
             gL(v) = CSng(Math.Cos(theta) * Math.Sqrt(2.0))
             gR(v) = CSng(Math.Sin(theta) * Math.Sqrt(2.0))
             ' The 0.37 factor offsets the second voice. At 20 ms and 48 kHz, voice 0 sits at 960

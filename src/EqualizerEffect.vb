@@ -181,7 +181,7 @@ Public Class EqualizerEffect
             left(i) = a
 
             ' Right channel (if present)
-            If right IsNot Nothing AndAlso right.Length > i Then
+            If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then
                 Dim b As Single = right(i)
                 b = ls.ProcessSample(b, lsR)
                 b = mp.ProcessSample(b, mpR)

@@ -102,7 +102,7 @@ Public Class HighPassEffect
             left(i) = yl
 
             ' Right
-            If right IsNot Nothing AndAlso right.Length > i Then
+            If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then
                 Dim xr = right(i)
                 Dim yr = _alpha * (_ylR + xr - _prevR)
                 _ylR = yr : _prevR = xr

@@ -100,7 +100,7 @@ Public Class LimiterEffect
             End If
 
             left(i) *= _gain
-            If right IsNot Nothing AndAlso right.Length > i Then right(i) *= _gain
+            If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then right(i) *= _gain
         Next
         ' Notifies only when the reading moves more than 0.1 dB, so listeners are not flooded
         ' every block.

@@ -72,7 +72,7 @@ Public Class LowPassEffect
             left(i) = CSng(_yl)
             ' Right must hold at least frames samples. Both channels share one coefficient but
             ' keep separate filter state.
-            If right IsNot Nothing Then
+            If right IsNot Nothing AndAlso right IsNot left Then
                 Dim xr As Double = CDbl(right(i))
                 _yr = _b * xr + _a * _yr
                 right(i) = CSng(_yr)

@@ -59,7 +59,7 @@ Public Class MasterGainEffect
             left(i) *= gain
             ' right may be Nothing for mono, or shorter than frames. left is not checked, so
             ' it must hold at least frames samples.
-            If right IsNot Nothing AndAlso right.Length > i Then
+            If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then
                 right(i) *= gain
             End If
         Next

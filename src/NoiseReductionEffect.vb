@@ -194,7 +194,7 @@ Public Class NoiseReductionEffect
             left(i) = xL * gainLinL
 
             ' ---- RIGHT channel ----
-            If right IsNot Nothing Then
+            If right IsNot Nothing AndAlso right IsNot left Then
                 Dim xR As Single = right(i)
                 Dim absR As Single = Math.Abs(xR)
                 _envR = CSng(If(absR > _envR,

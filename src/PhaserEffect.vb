@@ -266,7 +266,7 @@ Public Class PhaserEffect
 
             ' Wet/dry mix
             left(i) = dryAmt * left(i) + _mix * yL
-            If right IsNot Nothing Then right(i) = dryAmt * right(i) + _mix * yR
+            If right IsNot Nothing AndAlso right IsNot left Then right(i) = dryAmt * right(i) + _mix * yR
 
             ' LFO phase advance
             _lfoPhase += _lfoInc

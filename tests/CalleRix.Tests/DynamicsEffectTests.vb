@@ -9,6 +9,10 @@ Public Class DynamicsEffectTests
         ' -6 dB in, 14 dB over -20 dB at 4:1 comes out 3.5 dB over: -16.5 dB.
         Dim y = Through(New CompressorEffect() With {.ThresholdDb = -20, .Ratio = 4, .AttackMs = 1, .MakeupDb = 0}, Square(0.5F))
         Assert.InRange(20 * Math.Log10(Math.Abs(y.Last())), -16.6, -16.4)
+        ' Detection takes the louder side, so channels in opposite phase are compressed alike.
+        Dim l = Square(0.5F), r = l.Select(Function(v) -v).ToArray()
+        Run(New CompressorEffect() With {.ThresholdDb = -20, .Ratio = 4, .AttackMs = 1, .MakeupDb = 0}, l, r)
+        Assert.InRange(20 * Math.Log10(Math.Abs(r.Last())), -16.6, -16.4)
         Dim quiet = Square(0.05F)
         Assert.Equal(quiet, Through(New CompressorEffect() With {.ThresholdDb = -20}, quiet))
     End Sub

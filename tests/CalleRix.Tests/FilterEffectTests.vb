@@ -23,6 +23,25 @@ Public Class FilterEffectTests
     End Sub
 
     <Fact>
+    Public Sub AnEffectGivenOneArrayForBothSidesProcessesItOnce()
+        ' The interface allows the same array for left and right; it must come out as the left
+        ' side of a separate pair does.
+        Dim effects As Func(Of IAudioEffect)() = {
+            Function() New HighPassEffect() With {.CutoffHz = 1000}, Function() New LowPassEffect() With {.CutoffHz = 500},
+            Function() New EqualizerEffect() With {.MidGainDb = 12}, Function() New CompressorEffect() With {.ThresholdDb = -30},
+            Function() New LimiterEffect() With {.CeilingDb = -12}, Function() New MasterGainEffect() With {.GainDb = -6},
+            Function() New NoiseReductionEffect() With {.ThresholdDb = -3}, Function() New PhaserEffect() With {.Mix = 0.5F},
+            Function() New AutoTuneEffect() With {.Mix = 0.5F}}
+        For Each make In effects
+            Dim l = Tone(300, 4096, 0.5F), r = Tone(300, 4096, 0.5F), both = Tone(300, 4096, 0.5F)
+            Dim a = make(), b = make()
+            a.Prepare(Fs, 4096, 2) : a.Process(l, r, 4096)
+            b.Prepare(Fs, 4096, 2) : b.Process(both, both, 4096)
+            Assert.Equal(l, both)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DeEsserCutsALoudSibilantToneAndLeavesTheVoiceBand()
         Dim ess = Tone(7000, Fs \ 2, 0.5F), voice = Tone(300, Fs \ 2, 0.5F)
         Assert.True(GainDb(ess, Through(New DeEsserEffect(), ess)) < -3)

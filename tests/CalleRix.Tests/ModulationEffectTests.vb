@@ -42,5 +42,10 @@ Public Class ModulationEffectTests
         Assert.Equal(1.0F, l(960), 4)
         Assert.InRange(PeakAt(r, 1, 4000), 1315, 1316)
         Assert.Equal(0.0F, r(960), 4)
+        ' A single voice sits in the centre whatever the width.
+        l = Impulse(Fs \ 10, 0) : r = Impulse(Fs \ 10, 0)
+        Run(New DoublerEffect() With {.Voices = 1, .DelayMs = 20, .DetuneCents = 0, .Width = 0.8F, .Wet = 1, .Dry = 0}, l, r)
+        Assert.Equal(1.0F, l(960), 4)
+        Assert.Equal(1.0F, r(960), 4)
     End Sub
 End Class
