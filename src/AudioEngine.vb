@@ -413,14 +413,16 @@ Public Class AudioEngine
             ' Latency is clamped to 5..200 ms. The monitor below uses 10..200 ms.
             Dim wasapiLatencyMs = Math.Max(5, Math.Min(200, _config.WasapiLatencyMs))
             Dim mode = If(_config.WasapiExclusive, AudioClientShareMode.Exclusive, AudioClientShareMode.Shared)
-            ' Exclusive mode can be refused for this device or format. In that case the output is
-            ' opened in shared mode.
+            ' Exclusive mode can be refused for this device or format, which Init reports. In that
+            ' case the output is opened in shared mode.
             Try
                 _output = New WasapiOut(outputDevice, mode, False, wasapiLatencyMs)
+                _output.Init(_buffered)
             Catch exOut As Exception
+                _output?.Dispose()
                 _output = New WasapiOut(outputDevice, AudioClientShareMode.Shared, False, wasapiLatencyMs)
+                _output.Init(_buffered)
             End Try
-            _output.Init(_buffered)
 
             ' The config takes on the capture format. Effects, meters and the output, which is fed
             ' from a provider in that same format, all follow the capture device.

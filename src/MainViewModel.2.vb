@@ -771,6 +771,7 @@ Partial Public Class MainViewModel
         _keyDetector.Clear()
         _keyPitch = New YinPitchDetector()
         _keyPitch.Configure(sampleRate, 70, 1100, 40)
+        _keyPitchRate = sampleRate
         _keyHopSamples = Math.Max(1, CInt(sampleRate * KeyHopSeconds))
         _keySinceHop = 0
         _keyLastF0 = 0.0

@@ -405,10 +405,11 @@ Partial Public Class MainViewModel
             ' The input default uses the Communications role, while the output uses Multimedia.
             ' FirstOrDefault leaves the selection as Nothing if the default is not in the active
             ' list.
-            Dim defaultIn As MMDevice = _mmEnum.GetDefaultAudioEndpoint(DataFlow.Capture, Role.Communications)
+            ' The output is selected first, so a machine with no capture device still gets it.
             Dim defaultOut As MMDevice = _mmEnum.GetDefaultAudioEndpoint(DataFlow.Render, Role.Multimedia)
-            _selectedInputDevice = InputDevices.FirstOrDefault(Function(info) info.Id = defaultIn.ID)
             _selectedOutputDevice = OutputDevices.FirstOrDefault(Function(info) info.Id = defaultOut.ID)
+            Dim defaultIn As MMDevice = _mmEnum.GetDefaultAudioEndpoint(DataFlow.Capture, Role.Communications)
+            _selectedInputDevice = InputDevices.FirstOrDefault(Function(info) info.Id = defaultIn.ID)
         Catch
         End Try
 
@@ -441,7 +442,7 @@ Partial Public Class MainViewModel
         _BufferSizeOptions = New ObjectModel.ObservableCollection(Of Integer)(New Integer() {64, 128, 256, 512, 1024})
         _ChannelOptions = New ObjectModel.ObservableCollection(Of Integer)(New Integer() {1, 2})
         _QualityPresets = New ObjectModel.ObservableCollection(Of String)(New String() {"Low Latency", "Balanced", "High Quality"})
-        QualityPreset = "Balanced"
+        ApplyQualityPreset(_qualityPreset)
 
         CheckLibraries()
 

@@ -59,8 +59,9 @@ Public NotInheritable Class MidiFootController
                     ' Handlers attach before Start so no early message is missed.
                     AddHandler mi.MessageReceived, AddressOf OnMessage
                     AddHandler mi.ErrorReceived, AddressOf OnError
-                    mi.Start()
+                    ' Held before Start, so a failed Start is closed by the catch below.
                     _in = mi
+                    mi.Start()
                     _deviceName = name
                     Return True
                 End If

@@ -108,6 +108,7 @@ Public Class VstEditorHost
             Dim host = GetHost()
             If host IsNot Nothing AndAlso _opened Then host.CloseEditor()
         Catch : End Try
+        _opened = False
 
         DestroyWindow(hwnd.Handle)
     End Sub

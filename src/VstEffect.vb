@@ -155,6 +155,8 @@ Public Class VstEffect
 
         _editorControl = Nothing
         _editorVisible = False
+        OnPropertyChanged("EditorControl")
+        OnPropertyChanged("EditorVisible")
 
         ' Replaced by the plugin's own name if Prepare loads it.
         Name = Path.GetFileNameWithoutExtension(newPath)

@@ -749,11 +749,12 @@ Friend Partial Class VstPluginHost
     End Function
 
     Public Function OpenEditor(parentHwnd As IntPtr) As Boolean
-        ' This returns False if an editor is already open or there is no editor method. Only a
-        ' Boolean False result counts as failure.
+        ' This returns False if an editor is already open or there is no editor method. A Boolean
+        ' False result counts as failure, and so does Nothing from a method that returns a value,
+        ' which is how SafeCall reports an exception.
         If _editorOpen OrElse _miEditorOpen Is Nothing Then Return False
         Dim obj = SafeCall(_miEditorOpen, parentHwnd)
-        Dim success As Boolean = True
+        Dim success As Boolean = obj IsNot Nothing OrElse _miEditorOpen.ReturnType Is GetType(Void)
         If TypeOf obj Is Boolean Then success = CBool(obj)
         If success Then _editorOpen = True
         Return success

@@ -101,6 +101,8 @@ Public Class WavTapRecorder
         For i = 0 To frames - 1
             inter(idx) = left(i) : idx += 1
             If ch > 1 Then inter(idx) = right(i) : idx += 1
+            ' Channels past the second stay silent, so each frame keeps its own slots.
+            idx = (i + 1) * ch
         Next
         Try
             ' TryAdd without a timeout never blocks the audio thread.
