@@ -56,14 +56,14 @@ Public Class AutoTuneEffect
 
     Private ReadOnly _cfgLock As New Object()
 
-    Private _PitchQualityField As PitchMode = PitchMode.Balanced
+    Private _pitchQuality As PitchMode = PitchMode.Balanced
     Public Property PitchQuality As PitchMode
         Get
-            Return _PitchQualityField
+            Return _pitchQuality
         End Get
         Set(ByVal value As PitchMode)
-            If _PitchQualityField <> value Then
-                _PitchQualityField = value
+            If _pitchQuality <> value Then
+                _pitchQuality = value
                 MarkReconfigure()
             End If
         End Set
@@ -72,27 +72,27 @@ Public Class AutoTuneEffect
     ''' <summary>
     ''' 0 or less uses the PitchQuality default.
     ''' </summary>
-    Private _DetectionWindowMsField As Integer = 0
+    Private _detectionWindowMs As Integer = 0
     Public Property DetectionWindowMs As Integer
         Get
-            Return _DetectionWindowMsField
+            Return _detectionWindowMs
         End Get
         Set(ByVal value As Integer)
-            If _DetectionWindowMsField <> value Then
-                _DetectionWindowMsField = value
+            If _detectionWindowMs <> value Then
+                _detectionWindowMs = value
                 MarkReconfigure()
             End If
         End Set
     End Property
 
-    Private _DetectionIntervalMsField As Integer = 20
+    Private _detectionIntervalMs As Integer = 20
     Public Property DetectionIntervalMs As Integer
         Get
-            Return _DetectionIntervalMsField
+            Return _detectionIntervalMs
         End Get
         Set(ByVal value As Integer)
-            If _DetectionIntervalMsField <> value Then
-                _DetectionIntervalMsField = value
+            If _detectionIntervalMs <> value Then
+                _detectionIntervalMs = value
                 MarkReconfigure()
             End If
         End Set
@@ -101,14 +101,14 @@ Public Class AutoTuneEffect
     ''' <summary>
     ''' 0 or less uses the PitchQuality default.
     ''' </summary>
-    Private _LookaheadMsField As Integer = 0
+    Private _lookaheadMs As Integer = 0
     Public Property LookaheadMs As Integer
         Get
-            Return _LookaheadMsField
+            Return _lookaheadMs
         End Get
         Set(ByVal value As Integer)
-            If _LookaheadMsField <> value Then
-                _LookaheadMsField = value
+            If _lookaheadMs <> value Then
+                _lookaheadMs = value
                 MarkReconfigure()
             End If
         End Set
@@ -408,9 +408,9 @@ Public Class AutoTuneEffect
             Dim dt As Double = frames / CDbl(_sampleRate)
             _vibPhase += 2.0 * Math.PI * _vibratoRateHz * dt
             If _vibPhase > 2.0 * Math.PI Then _vibPhase -= 2.0 * Math.PI
-            Dim vibCents As Double = (_vibratoDepthCents / 100.0) * Math.Sin(_vibPhase)
+            Dim vibSemitones As Double = (_vibratoDepthCents / 100.0) * Math.Sin(_vibPhase)
             ' Depth/100 is in semitones, so 100 cents swings the factor ±1 semitone.
-            targetFactor *= Math.Pow(2.0, vibCents / 12.0)
+            targetFactor *= Math.Pow(2.0, vibSemitones / 12.0)
         End If
 
         StreamingPitchShift(left, right, frames, _appliedFactor, targetFactor)
@@ -540,12 +540,12 @@ Public Class AutoTuneEffect
     ''' Catmull-Rom cubic: returns p1 at t = 0 and reaches p2 at t = 1.
     ''' </summary>
     Private Shared Function Hermite4(p0 As Single, p1 As Single, p2 As Single, p3 As Single, t As Single) As Single
-        Dim cm1 As Single = 0.5F * (p2 - p0)
+        Dim c1 As Single = 0.5F * (p2 - p0)
         Dim c2 As Single = p0 - 2.5F * p1 + 2.0F * p2 - 0.5F * p3
         Dim c3 As Single = 0.5F * (p3 - p0) + 1.5F * (p1 - p2)
         Dim t2 As Single = t * t
         Dim t3 As Single = t2 * t
-        Return c3 * t3 + c2 * t2 + cm1 * t + p1
+        Return c3 * t3 + c2 * t2 + c1 * t + p1
     End Function
 
     Private Function SnapToScale(freq As Double) As Double

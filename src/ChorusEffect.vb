@@ -181,10 +181,10 @@ Public Class ChorusEffect
         Dim widthScale As Double = _width * Math.PI
 
         For i As Integer = 0 To frames - 1
-            Dim phaseL As Double = Math.Sin(_lfoPhase)
-            Dim phaseR As Double = Math.Sin(_lfoPhase + widthScale)
-            Dim modL As Double = (phaseL + 1.0) * 0.5
-            Dim modR As Double = (phaseR + 1.0) * 0.5
+            Dim lfoL As Double = Math.Sin(_lfoPhase)
+            Dim lfoR As Double = Math.Sin(_lfoPhase + widthScale)
+            Dim modL As Double = (lfoL + 1.0) * 0.5
+            Dim modR As Double = (lfoR + 1.0) * 0.5
             ' Delay sweeps from DelayMs up to DelayMs + DepthMs, since mod stays in 0..1.
             Dim dL As Double = (CDbl(_delayMs) + CDbl(_depthMs) * modL) * _sampleRate / 1000.0
             Dim dR As Double = (CDbl(_delayMs) + CDbl(_depthMs) * modR) * _sampleRate / 1000.0

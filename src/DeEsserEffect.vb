@@ -19,7 +19,7 @@ Public Class DeEsserEffect
         End Get
     End Property
 
-    Private Shadows _Name As String
+    Private _Name As String
     Public Property Name As String Implements IAudioEffect.Name
         Get
             Return _Name
@@ -29,7 +29,7 @@ Public Class DeEsserEffect
         End Set
     End Property
 
-    Private Shadows _Bypassed As Boolean
+    Private _Bypassed As Boolean
     Public Property Bypassed As Boolean Implements IAudioEffect.Bypassed
         Get
             Return _Bypassed
@@ -177,8 +177,8 @@ Public Class DeEsserEffect
             Dim bR As Double = _lpR + (1.0 - _lpA) * (hR - _lpR) : _lpR = bR
 
             ' Envelope detection on selected band only
-            Dim magL As Double = (Math.Abs(bL) + Math.Abs(bR)) * 0.5
-            If magL > _envL Then _envL += _atk * (magL - _envL) Else _envL += _rel * (magL - _envL)
+            Dim mag As Double = (Math.Abs(bL) + Math.Abs(bR)) * 0.5
+            If mag > _envL Then _envL += _atk * (mag - _envL) Else _envL += _rel * (mag - _envL)
             _envR = _envL  ' linked sidechain
 
             ' Gain computation (soft knee 0, ratio-limited)

@@ -6,14 +6,14 @@ Imports System.Runtime.CompilerServices
 Public Class DelayEffect
     Implements IAudioEffect
 
-   Private Shadows _id As Guid = Guid.NewGuid()
+   Private _id As Guid = Guid.NewGuid()
    Public ReadOnly Property Id As Guid Implements IAudioEffect.Id
       Get
          Return _id
       End Get
    End Property
 
-   Private Shadows _Name As String
+   Private _Name As String
    Public Property Name As String Implements IAudioEffect.Name
       Get
          Return _Name
@@ -22,7 +22,7 @@ Public Class DelayEffect
          _Name = value
       End Set
    End Property
-   Private Shadows _Bypassed As Boolean
+   Private _Bypassed As Boolean
    Public Property Bypassed As Boolean Implements IAudioEffect.Bypassed
       Get
          Return _Bypassed

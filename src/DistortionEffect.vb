@@ -4,14 +4,14 @@ Imports System
 Public Class DistortionEffect
     Implements IAudioEffect
 
-   Private Shadows _id As Guid = Guid.NewGuid()
+   Private _id As Guid = Guid.NewGuid()
    Public ReadOnly Property Id As Guid Implements IAudioEffect.Id
       Get
          Return _id
       End Get
    End Property
 
-   Private Shadows _Name As String
+   Private _Name As String
    Public Property Name As String Implements IAudioEffect.Name
       Get
          Return _Name
@@ -20,7 +20,7 @@ Public Class DistortionEffect
          _Name = value
       End Set
    End Property
-   Private Shadows _Bypassed As Boolean
+   Private _Bypassed As Boolean
    Public Property Bypassed As Boolean Implements IAudioEffect.Bypassed
       Get
          Return _Bypassed
@@ -116,8 +116,7 @@ Public Class DistortionEffect
       Dim hz As Double = Math.Max(20.0, Math.Min(20000.0, CDbl(_toneHz)))
       ' Example: 8000 Hz at 48000 Hz gives about 0.351. A larger value keeps more of the previous
       ' output and darkens the tone.
-      Dim a As Double = Math.Exp(-2.0 * Math.PI * hz / _sampleRate)
-      _toneA = a
+      _toneA = Math.Exp(-2.0 * Math.PI * hz / _sampleRate)
    End Sub
 
    Public Sub Process(left As Single(), right As Single(), frames As Integer) Implements IAudioEffect.Process

@@ -171,22 +171,22 @@ Public Class EqualizerEffect
 
         For i As Integer = 0 To frames - 1
             ' Left channel
-            Dim a As Single = left(i)
+            Dim sampleL As Single = left(i)
             ' Cascade: low → mid → high
-            a = ls.ProcessSample(a, lsL)
+            sampleL = ls.ProcessSample(sampleL, lsL)
             ' Each stage keeps separate state per channel. Sharing one state between stages or
             ' channels would mix their histories.
-            a = mp.ProcessSample(a, mpL)
-            a = hs.ProcessSample(a, hsL)
-            left(i) = a
+            sampleL = mp.ProcessSample(sampleL, mpL)
+            sampleL = hs.ProcessSample(sampleL, hsL)
+            left(i) = sampleL
 
             ' Right channel (if present)
             If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then
-                Dim b As Single = right(i)
-                b = ls.ProcessSample(b, lsR)
-                b = mp.ProcessSample(b, mpR)
-                b = hs.ProcessSample(b, hsR)
-                right(i) = b
+                Dim sampleR As Single = right(i)
+                sampleR = ls.ProcessSample(sampleR, lsR)
+                sampleR = mp.ProcessSample(sampleR, mpR)
+                sampleR = hs.ProcessSample(sampleR, hsR)
+                right(i) = sampleR
             End If
         Next
     End Sub

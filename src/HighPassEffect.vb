@@ -52,8 +52,8 @@ Public Class HighPassEffect
 
     ' Internal
     Private _alpha As Single
-    Private _ylL As Single, _ylR As Single
-    Private _prevL As Single, _prevR As Single
+    Private _yPrevL As Single, _yPrevR As Single
+    Private _xPrevL As Single, _xPrevR As Single
     Private _sampleRate As Integer
     Private _cutSmoother As ParamSmoother
 
@@ -66,8 +66,8 @@ Public Class HighPassEffect
         ' The smoother is recreated on each Prepare and seeded with the current cutoff.
         _cutSmoother = New ParamSmoother(sampleRate, 30.0F, _cutoffHz)
         RecomputeFrom(_cutoffHz)
-        _ylL = 0.0F : _ylR = 0.0F
-        _prevL = 0.0F : _prevR = 0.0F
+        _yPrevL = 0.0F : _yPrevR = 0.0F
+        _xPrevL = 0.0F : _xPrevR = 0.0F
     End Sub
 
     ' Call when cutoff or sample rate changes
@@ -97,23 +97,23 @@ Public Class HighPassEffect
             Dim xl = left(i)
             ' y[n] = alpha·(y[n-1] + x[n] − x[n-1]). A constant input adds nothing, so the output
             ' decays toward zero and DC is removed.
-            Dim yl = _alpha * (_ylL + xl - _prevL)
-            _ylL = yl : _prevL = xl
+            Dim yl = _alpha * (_yPrevL + xl - _xPrevL)
+            _yPrevL = yl : _xPrevL = xl
             left(i) = yl
 
             ' Right
             If right IsNot Nothing AndAlso right IsNot left AndAlso right.Length > i Then
                 Dim xr = right(i)
-                Dim yr = _alpha * (_ylR + xr - _prevR)
-                _ylR = yr : _prevR = xr
+                Dim yr = _alpha * (_yPrevR + xr - _xPrevR)
+                _yPrevR = yr : _xPrevR = xr
                 right(i) = yr
             End If
         Next
     End Sub
 
     Public Sub Reset() Implements IAudioEffect.Reset
-        _ylL = 0.0F : _ylR = 0.0F
-        _prevL = 0.0F : _prevR = 0.0F
+        _yPrevL = 0.0F : _yPrevR = 0.0F
+        _xPrevL = 0.0F : _xPrevR = 0.0F
         ' Snaps the smoother to the current cutoff, so no glide follows a reset.
         _cutSmoother?.Reset(_cutoffHz)
     End Sub

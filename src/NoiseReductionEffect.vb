@@ -23,7 +23,7 @@ Public Class NoiseReductionEffect
             Return _thresholdDb
         End Get
         Set(value As Single)
-            _thresholdDb = CSng(Math.Max(-80.0F, Math.Min(0.0F, value)))
+            _thresholdDb = Math.Max(-80.0F, Math.Min(0.0F, value))
         End Set
     End Property
 
@@ -36,7 +36,7 @@ Public Class NoiseReductionEffect
         Set(value As Single)
             ' Clamping to -60..0 means the target gain is never above 0 dB, so the gate only
             ' attenuates.
-            _reductionDb = CSng(Math.Max(-60.0F, Math.Min(0.0F, value)))
+            _reductionDb = Math.Max(-60.0F, Math.Min(0.0F, value))
         End Set
     End Property
 
@@ -49,7 +49,7 @@ Public Class NoiseReductionEffect
         Set(value As Single)
             ' Ratio is kept at 1 or more, so reduction grows at least as fast as the level falls
             ' below the threshold.
-            _ratio = CSng(Math.Max(1.0F, Math.Min(12.0F, value)))
+            _ratio = Math.Max(1.0F, Math.Min(12.0F, value))
         End Set
     End Property
 
@@ -62,7 +62,7 @@ Public Class NoiseReductionEffect
         End Get
         Set(value As Single)
             ' At 0 dB the upper and lower edges coincide and the ramp branch is never reached.
-            _hysteresisDb = CSng(Math.Max(0.0F, Math.Min(24.0F, value)))
+            _hysteresisDb = Math.Max(0.0F, Math.Min(24.0F, value))
         End Set
     End Property
 
@@ -75,7 +75,7 @@ Public Class NoiseReductionEffect
         Set(value As Single)
             ' 0 ms is allowed; UpdateCoeffs floors the time at 1 µs, which gives an alpha of about
             ' 1, meaning no smoothing.
-            _attackMs = CSng(Math.Max(0.0F, Math.Min(200.0F, value)))
+            _attackMs = Math.Max(0.0F, Math.Min(200.0F, value))
             ' Does nothing until Prepare has set _sampleRate. Prepare recomputes the coefficients
             ' anyway.
             UpdateCoeffs()
@@ -89,7 +89,7 @@ Public Class NoiseReductionEffect
             Return _releaseMs
         End Get
         Set(value As Single)
-            _releaseMs = CSng(Math.Max(10.0F, Math.Min(1000.0F, value)))
+            _releaseMs = Math.Max(10.0F, Math.Min(1000.0F, value))
             UpdateCoeffs()
         End Set
     End Property
@@ -160,24 +160,24 @@ Public Class NoiseReductionEffect
             '   - At/above the upper edge of the band: no reduction (target = 0 dB)
             '   - Below the lower edge: reduction scaled by ratio, limited to _reductionDb
             '   - In the hysteresis band, linearly ramp toward 0
-            Dim levelL As Single = ThresholdDb + hHalf      ' upper edge of dead-zone
-            Dim levelN As Single = ThresholdDb - hHalf      ' lower edge (full reduction begins below here)
+            Dim upperL As Single = ThresholdDb + hHalf      ' upper edge of dead-zone
+            Dim lowerL As Single = ThresholdDb - hHalf      ' lower edge (full reduction begins below here)
 
             Dim targetDbL As Single
-            If envDbL >= levelL Then
+            If envDbL >= upperL Then
                 ' Signal is above the band: let it through
                 targetDbL = 0.0F
-            ElseIf envDbL <= levelN Then
+            ElseIf envDbL <= lowerL Then
                 ' Signal is below the band: apply reduction scaled by ratio
                 ' The further below the threshold, the more gain reduction (progressive gating).
-                Dim depthBelowN As Single = ThresholdDb - envDbL
-                ' Depth is measured from ThresholdDb, not levelN, so this meets the ramp branch at
+                Dim depthBelowThreshold As Single = ThresholdDb - envDbL
+                ' Depth is measured from ThresholdDb, not lowerL, so this meets the ramp branch at
                 ' t = 1. Example: threshold -50, envelope -60, ratio 2.5 gives -25, limited to
                 ' -12.
-                targetDbL = Math.Max(_reductionDb, -(depthBelowN * _ratio))
+                targetDbL = Math.Max(_reductionDb, -(depthBelowThreshold * _ratio))
             Else
-                ' In the hysteresis band: ramp from 0 (at levelL) to reduction (at levelN)
-                Dim t As Single = (levelL - envDbL) / Math.Max(0.0001F, (levelL - levelN))
+                ' In the hysteresis band: ramp from 0 (at upperL) to reduction (at lowerL)
+                Dim t As Single = (upperL - envDbL) / Math.Max(0.0001F, (upperL - lowerL))
                 Dim depthBelowThreshold As Single = ThresholdDb - envDbL
                 ' Example: threshold -50, hysteresis 2 gives a band of -51..-49. An envelope of
                 ' -50.5 gives t = 0.75 and a target of -1.25 × 0.75 ≈ -0.94 dB.
@@ -186,8 +186,8 @@ Public Class NoiseReductionEffect
 
             ' Smooth the gain reduction: attack coefficient when the gain rises
             ' (less reduction), release coefficient when it falls (more reduction).
-            Dim alpGL = If(targetDbL > _gainDbL, _alphaAtk, _alphaRel)
-            _gainDbL = CSng(_gainDbL + alpGL * (targetDbL - _gainDbL))
+            Dim gainAlphaL = If(targetDbL > _gainDbL, _alphaAtk, _alphaRel)
+            _gainDbL = CSng(_gainDbL + gainAlphaL * (targetDbL - _gainDbL))
 
             ' Apply: convert dB to linear and scale the sample
             Dim gainLinL = CSng(Math.Pow(10.0, _gainDbL / 20.0))
@@ -202,23 +202,23 @@ Public Class NoiseReductionEffect
                            _envR + _alphaRel * (absR - _envR)))
                 Dim envDbR As Single = 20.0F * CSng(Math.Log10(Math.Max(0.000000001F, _envR)))
 
-                Dim levelR As Single = ThresholdDb + hHalf
-                Dim levelN_R As Single = ThresholdDb - hHalf
+                Dim upperR As Single = ThresholdDb + hHalf
+                Dim lowerR As Single = ThresholdDb - hHalf
 
                 Dim targetDbR As Single
-                If envDbR >= levelR Then
+                If envDbR >= upperR Then
                     targetDbR = 0.0F
-                ElseIf envDbR <= levelN_R Then
-                    Dim depthBelowN As Single = ThresholdDb - envDbR
-                    targetDbR = Math.Max(_reductionDb, -(depthBelowN * _ratio))
+                ElseIf envDbR <= lowerR Then
+                    Dim depthBelowThreshold As Single = ThresholdDb - envDbR
+                    targetDbR = Math.Max(_reductionDb, -(depthBelowThreshold * _ratio))
                 Else
-                    Dim t As Single = (levelR - envDbR) / Math.Max(0.0001F, (levelR - levelN_R))
+                    Dim t As Single = (upperR - envDbR) / Math.Max(0.0001F, (upperR - lowerR))
                     Dim depthBelowThreshold As Single = ThresholdDb - envDbR
                     targetDbR = Math.Min(0.0F, Math.Max(_reductionDb, -(depthBelowThreshold * _ratio))) * t
                 End If
 
-                Dim alpGR = If(targetDbR > _gainDbR, _alphaAtk, _alphaRel)
-                _gainDbR = CSng(_gainDbR + alpGR * (targetDbR - _gainDbR))
+                Dim gainAlphaR = If(targetDbR > _gainDbR, _alphaAtk, _alphaRel)
+                _gainDbR = CSng(_gainDbR + gainAlphaR * (targetDbR - _gainDbR))
 
                 Dim gainLinR = CSng(Math.Pow(10.0, _gainDbR / 20.0))
                 right(i) = xR * gainLinR

@@ -113,12 +113,12 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
         End If
 
         'Frame buffering + resampler group delay, so the two lanes stay in step.
-        Dim frameMs As Integer = CInt(Math.Ceiling(RNNoiseNative.FrameSize * _sampleRate /
+        Dim frameSamples As Integer = CInt(Math.Ceiling(RNNoiseNative.FrameSize * _sampleRate /
                                                    RNNoiseNative.SampleRate))
         ' Both terms are engine-rate samples. At 44.1 kHz one frame is 480 * 44100 / 48000 = 441
         ' samples, plus 36 for the resamplers, giving 477. At 48 kHz it is 480 with no resampler
         ' term.
-        _latency = frameMs + If(_up Is Nothing, 0, 36)
+        _latency = frameSamples + If(_up Is Nothing, 0, 36)
         Dim cap As Integer = 1
         ' The FIFO size is the next power of two at or above four times the latency, so indices
         ' can wrap with a mask. At 477 samples, 4 * 477 = 1908 gives 2048.
@@ -168,21 +168,21 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
         If _frameFill < RNNoiseNative.FrameSize Then Return
 
         _frameFill = 0
-        Dim v As Single = _state.ProcessFrame(_frameOut, _frameIn)
+        Dim voiceProb As Single = _state.ProcessFrame(_frameOut, _frameIn)
         ' One-pole smoothing once per 10 ms frame. Starting from 0 with a steady probability of 1,
         ' it goes 0.3, 0.51, 0.657.
-        _vad += 0.3F * (v - _vad)
+        _vad += 0.3F * (voiceProb - _vad)
 
         'Dry lane: the frame that was buffered one frame earlier, so both lanes pass the
         'resampler at the same instants and carry the same group delay.
         For i As Integer = 0 To RNNoiseNative.FrameSize - 1
-            Dim w As Single = _frameOut(i) / Scale
+            Dim wet As Single = _frameOut(i) / Scale
             Dim dry As Single = _prevDry(i)
             If _down Is Nothing Then
-                Push(_fifo, _fifoCount, w)
+                Push(_fifo, _fifoCount, wet)
                 Push(_fifoDry, _fifoDryCount, dry)
             Else
-                _down.Push(w)
+                _down.Push(wet)
                 Dim o As Single
                 While _down.TryPull(o)
                     Push(_fifo, _fifoCount, o)
@@ -201,7 +201,7 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
     Public Sub Process(left As Single(), right As Single(), frames As Integer) Implements IAudioEffect.Process
         If Bypassed OrElse Not _ready OrElse frames <= 0 Then Return
         ' Gains are read once per block, so a Strength change takes effect at the next call.
-        Dim wetSig As Single = _strength, drySig As Single = 1.0F - _strength
+        Dim wetGain As Single = _strength, dryGain As Single = 1.0F - _strength
         ' Both FIFOs share this mask and _fifoRead. They must therefore have the same length and
         ' receive samples in step.
         Dim mask As Integer = _fifo.Length - 1
@@ -220,7 +220,7 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
                 End While
             End If
 
-            Dim wet As Single = 0.0F, clean As Single = 0.0F
+            Dim wet As Single = 0.0F, dry As Single = 0.0F
             ' An empty FIFO yields silence for that sample rather than stalling. The read index
             ' still advances.
             If _fifoCount > 0 Then
@@ -228,12 +228,12 @@ Public Class NoiseSuppressorEffect : Implements IAudioEffect
                 _fifoCount -= 1
             End If
             If _fifoDryCount > 0 Then
-                clean = _fifoDry(_fifoRead)
+                dry = _fifoDry(_fifoRead)
                 _fifoDryCount -= 1
             End If
             _fifoRead = (_fifoRead + 1) And mask
 
-            Dim o As Single = wetSig * wet + drySig * clean
+            Dim o As Single = wetGain * wet + dryGain * dry
             left(i) = o
             If right IsNot Nothing Then right(i) = o
         Next

@@ -169,8 +169,8 @@ Public Class PhaserEffect
 
         Dim aL = _apL
         Dim aR = _apR
-        Dim S As Integer = Math.Min(aL.Length, aR.Length)
-        If S <= 0 Then Return
+        Dim stageCount As Integer = Math.Min(aL.Length, aR.Length)
+        If stageCount <= 0 Then Return
 
         Dim dryAmt As Single = 1.0F - _mix
         Dim fb As Single = _feedback
@@ -240,14 +240,14 @@ Public Class PhaserEffect
             Dim inR = If(right IsNot Nothing, right(i), inL)
 
             ' Feedback from the output of the previous stage
-            inL += aL(S - 1).y1 * fb
-            If right IsNot Nothing Then inR += aR(S - 1).y1 * fb
+            inL += aL(stageCount - 1).y1 * fb
+            If right IsNot Nothing Then inR += aR(stageCount - 1).y1 * fb
 
             Dim yL = inL
             Dim yR = inR
 
             ' Cascade of identical allpass stages
-            For stage As Integer = 0 To S - 1
+            For stage As Integer = 0 To stageCount - 1
                 Dim stL As APState = aL(stage)
                 ' Allpass difference equation: y[n] = -a·x[n] + x[n-1] + a·y[n-1].
                 Dim yNewL As Single = CSng(-(alphaL * yL) + stL.x1 + (alphaL * stL.y1))

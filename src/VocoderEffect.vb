@@ -160,12 +160,12 @@ Public Class VocoderEffect
         For i = 0 To n - 1
             ' Centres are capped at 0.9 × Nyquist. At an 8 kHz rate, any band above 3600 Hz
             ' sits at 3600 Hz.
-            Dim fa = Math.Min(nyq * 0.9, FMin * Math.Pow(r, i))
-            Dim fsd = Math.Max(50.0, Math.Min(nyq * 0.9, fa * shiftRatio))
-            s.Ana(i) = New Bandpass(fs, fa, q)
-            s.Syn(i) = New Bandpass(fs, fsd, q)
+            Dim fAna = Math.Min(nyq * 0.9, FMin * Math.Pow(r, i))
+            Dim fSyn = Math.Max(50.0, Math.Min(nyq * 0.9, fAna * shiftRatio))
+            s.Ana(i) = New Bandpass(fs, fAna, q)
+            s.Syn(i) = New Bandpass(fs, fSyn, q)
             ' Synth band gain: compensate the RMS attenuation of the noise through the high-Q bandpass
-            Dim w = Math.PI * fsd / (q * fs)
+            Dim w = Math.PI * fSyn / (q * fs)
             s.SynGain(i) = CSng(1.0 / (NoiseStdDev * Math.Sqrt(Math.Max(1.0E-6, w))))
         Next
         Dim old = _set
@@ -207,7 +207,7 @@ Public Class VocoderEffect
         Dim s = _set
         If s Is Nothing Then Exit Sub
         Dim n = s.Count, mixAmt = _mix, dry = 1.0F - mixAmt, width = _stereoWidth
-        Dim aC = _attackCoef, releaseC = _releaseCoef
+        Dim attackC = _attackCoef, releaseC = _releaseCoef
         For i = 0 To frames - 1
             ' A Nothing right channel is treated as mono, and only left is written back.
             Dim L = left(i), R = If(right IsNot Nothing, right(i), L)
@@ -217,14 +217,14 @@ Public Class VocoderEffect
             For b = 0 To n - 1
                 Dim ana = CSng(Math.Abs(s.Ana(b).Process(mono)))
                 Dim env = s.Env(b)
-                If ana > env Then env += CSng(aC * (ana - env)) Else env += CSng(releaseC * (ana - env))
+                If ana > env Then env += CSng(attackC * (ana - env)) Else env += CSng(releaseC * (ana - env))
                 s.Env(b) = env
-                Dim su = s.Syn(b).Process(noise) * s.SynGain(b) * env
+                Dim synOut = s.Syn(b).Process(noise) * s.SynGain(b) * env
                 ' Band 0 pans to −0.5 × width and the last band to +0.5 × width. At width 1,
                 ' the lowest band goes fully left: left gain 1, right gain 0.
                 Dim pan = (b / CDbl(Math.Max(1, n - 1)) - 0.5) * width
-                wetL += su * Math.Min(1.0, 1.0 - 2.0 * pan)
-                wetR += su * Math.Min(1.0, 1.0 + 2.0 * pan)
+                wetL += synOut * Math.Min(1.0, 1.0 - 2.0 * pan)
+                wetR += synOut * Math.Min(1.0, 1.0 + 2.0 * pan)
             Next
             ' Mix the summed, trimmed wet bands with the dry signal
             left(i) = CSng(dry * L + mixAmt * wetL * OutputTrim)
