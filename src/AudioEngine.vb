@@ -118,14 +118,14 @@ Public Class AudioEngine
         ' appears.
         If _trkL.Length < frames Then _trkL = New Single(frames - 1) {}
         If _trkR.Length < frames Then _trkR = New Single(frames - 1) {}
-        Dim n = t.ReadBlock(_trkL, _trkR, frames)
+        Dim startFrame = t.ReadBlock(_trkL, _trkR, frames)
         ' The track is stopped before the event is raised. Later calls return -1, so the event
         ' fires once per end.
-        If n >= 0 AndAlso t.AtEnd Then
+        If startFrame >= 0 AndAlso t.AtEnd Then
             t.IsPlaying = False
             RaiseEvent TrackFinished(Me, EventArgs.Empty)
         End If
-        Return n
+        Return startFrame
     End Function
 
     ''' <summary>Summiert Prozess-Ausgang und Track-Sample für Kanal
@@ -337,7 +337,7 @@ Public Class AudioEngine
             If _config.UseAsio Then
                 StartAsio()
             ElseIf _config.UseNAudio Then
-                StartNaudio()
+                StartNAudio()
             Else
                 StartSimulated()
             End If
@@ -352,7 +352,7 @@ Public Class AudioEngine
                 ' With no ASIO driver installed, the engine falls back to WASAPI, as it does on
                 ' any ASIO error below.
                 If names Is Nothing OrElse names.Count() = 0 Then
-                    StartNaudio()
+                    StartNAudio()
                     Return
                 End If
                 driver = names(0)
@@ -377,11 +377,11 @@ Public Class AudioEngine
         Catch ex As Exception
 
             CleanupDevices()
-            StartNaudio()
+            StartNAudio()
         End Try
     End Sub
 
-    Private Sub StartNaudio()
+    Private Sub StartNAudio()
         Try
             Dim enumerator = New MMDeviceEnumerator()
             Dim inputDevice As MMDevice = Nothing
@@ -594,14 +594,14 @@ Public Class AudioEngine
         If _fadeR.Length < frames Then ReDim _fadeR(frames - 1)
         Array.Copy(_left, _fadeL, frames)
         If rightBuf IsNot Nothing Then Array.Copy(_right, _fadeR, frames)
-        Dim newFadeR = If(rightBuf IsNot Nothing, _fadeR, Nothing)
+        Dim fadeRightBuf = If(rightBuf IsNot Nothing, _fadeR, Nothing)
 
         ' Neue Mittel-Kette auf das Hauptsignal, alte auf die Kopie.
         For Each fx In fade.NewMid
             fx.Process(_left, rightBuf, frames)
         Next
         For Each fx In fade.OldMid
-            fx.Process(_fadeL, newFadeR, frames)
+            fx.Process(_fadeL, fadeRightBuf, frames)
         Next
 
         ' Kreuzblende: sin² fuer die neue, 1 - sin² fuer die alte Kette.
@@ -636,23 +636,23 @@ Public Class AudioEngine
     Private Sub UpdateMeters(frames As Integer, channels As Integer, sampleRate As Integer,
                              cpuMs As Double, notify As Boolean)
         Dim sumSqL As Double = 0, sumSqR As Double = 0
-        Dim peakDropL As Single = 0, peakDropR As Single = 0
+        Dim rawPeakL As Single = 0, rawPeakR As Single = 0
         For i = 0 To frames - 1
             Dim l = _left(i)
             sumSqL += CDbl(l) * l
             Dim al = Math.Abs(l)
-            If al > peakDropL Then peakDropL = al
+            If al > rawPeakL Then rawPeakL = al
             If channels > 1 Then
                 Dim r = _right(i)
                 sumSqR += CDbl(r) * r
                 Dim ar = Math.Abs(r)
-                If ar > peakDropR Then peakDropR = ar
+                If ar > rawPeakR Then rawPeakR = ar
             End If
         Next
         Dim dur = CSng(frames / Math.Max(1, sampleRate))
-        Dim peakL = _lPeak.Update(peakDropL, dur)
+        Dim peakL = _lPeak.Update(rawPeakL, dur)
         ' With mono input, the right meter mirrors the left.
-        Dim peakR = _rPeak.Update(If(channels > 1, peakDropR, peakDropL), dur)
+        Dim peakR = _rPeak.Update(If(channels > 1, rawPeakR, rawPeakL), dur)
 
         ' Peaks are updated on every block so that the smoothing timing holds even while events
         ' are throttled. RMS is computed only when an event goes out.
@@ -743,16 +743,15 @@ Public Class AudioEngine
 
         ' CPU-Zeit des Blocks messen und Meter bei jedem Block
         ' aktualisieren; die Events werden gedrosselt.
-        Dim ms = sw.Elapsed.TotalMilliseconds
-        _lastCpuMs = ms
+        _lastCpuMs = sw.Elapsed.TotalMilliseconds
         UpdateMeters(frames, channels, _config.SampleRate, _lastCpuMs, doUiUpdate)
 
         If doUiUpdate Then _lastUiMs = nowMs
 
 
         ' Track-Block lesen; die Position geht an PostBuffer.
-        Dim trackFrames = ReadTrack(frames)
-        RaiseEvent PostBuffer(Me, New AudioBufferEventArgs(_left, If(channels > 1, _right, Nothing), frames, _config.SampleRate, channels) With {.TrackPosition = trackFrames})
+        Dim trackPos = ReadTrack(frames)
+        RaiseEvent PostBuffer(Me, New AudioBufferEventArgs(_left, If(channels > 1, _right, Nothing), frames, _config.SampleRate, channels) With {.TrackPosition = trackPos})
 
 
         ' Playback-Puffer formatieren.
@@ -762,14 +761,14 @@ Public Class AudioEngine
 
         ' The track goes to main when SendTrackToMain is set or when no monitor exists. Otherwise
         ' main gets only the processed signal, and the monitor gets its own encode with the track.
-        withTrack = (trackFrames >= 0) AndAlso (SendTrackToMain OrElse _monitorBuffered Is Nothing)
+        withTrack = (trackPos >= 0) AndAlso (SendTrackToMain OrElse _monitorBuffered Is Nothing)
         EncodeF32(_outBytesF32, frames, channels, withTrack)
         ' On overflow, excess bytes are discarded because DiscardOnBufferOverflow is set.
         _asioPlayback.AddSamples(_outBytesF32, 0, bytesPlay)
 
         If _monitorBuffered IsNot Nothing Then
             ' Monitor bekommt den Track, wenn er nicht auf Main liegt.
-            If trackFrames >= 0 AndAlso Not withTrack Then
+            If trackPos >= 0 AndAlso Not withTrack Then
                 If _outF32Monitor.Length < bytesPlay Then ReDim _outF32Monitor(bytesPlay - 1)
                 EncodeF32(_outF32Monitor, frames, channels, True)
                 FeedMonitor(_outF32Monitor, bytesPlay)
@@ -827,26 +826,25 @@ Public Class AudioEngine
 
         ' CPU-Zeit des Blocks messen und Meter bei jedem Block
         ' aktualisieren; die Events werden gedrosselt.
-        Dim ms = sw.Elapsed.TotalMilliseconds
-        _lastCpuMs = ms
+        _lastCpuMs = sw.Elapsed.TotalMilliseconds
         UpdateMeters(frames, channels, wf.SampleRate, _lastCpuMs, doUiUpdate)
 
         If doUiUpdate Then _lastUiMs = nowMs
 
         ' Track-Block lesen; die Position geht an PostBuffer.
-        Dim trackFrames = ReadTrack(frames)
-        RaiseEvent PostBuffer(Me, New AudioBufferEventArgs(_left, If(channels > 1, _right, Nothing), frames, wf.SampleRate, channels) With {.TrackPosition = trackFrames})
+        Dim trackPos = ReadTrack(frames)
+        RaiseEvent PostBuffer(Me, New AudioBufferEventArgs(_left, If(channels > 1, _right, Nothing), frames, wf.SampleRate, channels) With {.TrackPosition = trackPos})
 
 
         ' The output is encoded in the capture format, because _buffered was created with it.
         Dim outLen = frames * channels * bytesPerSample
         If _outBytesCapture.Length < outLen Then ReDim _outBytesCapture(outLen - 1)
 
-        Dim withTrack = (trackFrames >= 0) AndAlso (SendTrackToMain OrElse _monitorBuffered Is Nothing)
+        Dim withTrack = (trackPos >= 0) AndAlso (SendTrackToMain OrElse _monitorBuffered Is Nothing)
         EncodeCapture(_outBytesCapture, frames, channels, bytesPerSample, kind, withTrack)
         _buffered.AddSamples(_outBytesCapture, 0, outLen)
         If _monitorBuffered IsNot Nothing Then
-            If trackFrames >= 0 AndAlso Not withTrack Then
+            If trackPos >= 0 AndAlso Not withTrack Then
                 If _outBytesMonitor.Length < outLen Then ReDim _outBytesMonitor(outLen - 1)
                 EncodeCapture(_outBytesMonitor, frames, channels, bytesPerSample, kind, True)
                 FeedMonitor(_outBytesMonitor, outLen)
@@ -868,11 +866,11 @@ Public Class AudioEngine
         ' Erweiterte Formate (WaveFormatExtensible) verweisen über wFormatTag
         ' auf die echte Kodierung im SubFormat-GUID.
         Dim encoding = wf.Encoding
-        If encoding = 65534 Then  ' WAVE_FORMAT_EXTENSIBLE
+        If encoding = WaveFormatEncoding.Extensible Then
             Dim ext = TryCast(wf, WaveFormatExtensible)
             If ext Is Nothing Then Return SampleKind.Unsupported
             Try
-                encoding = CType(ext.ToStandardWaveFormat().Encoding, WaveFormatEncoding)
+                encoding = ext.ToStandardWaveFormat().Encoding
             Catch
                 Return SampleKind.Unsupported
             End Try

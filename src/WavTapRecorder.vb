@@ -7,7 +7,7 @@ Public Class WavTapRecorder
     Implements IAudioTapRecorder
 
     Private _path As String
-    Private _sr, _chs As Integer
+    Private _sr, _channels As Integer
     Private _float As Boolean
     Private _writer As WaveFileWriter
     Private _queue As BlockingCollection(Of Single())
@@ -42,7 +42,7 @@ Public Class WavTapRecorder
         _drops = 0
         _path = path
         _sr = sampleRate
-        _chs = channels
+        _channels = channels
         _float = float32
         Try
             Dim fmt As WaveFormat =
@@ -93,20 +93,20 @@ Public Class WavTapRecorder
     Public Sub Write(left() As Single, right() As Single, frames As Integer) Implements IAudioTapRecorder.Write
         Dim q = _queue
         If Not _running OrElse q Is Nothing Then Return
-        Dim ch As Integer = Math.Max(1, _chs)
+        Dim ch As Integer = Math.Max(1, _channels)
         ' Mono source: left is duplicated into the right channel.
         If right Is Nothing Then right = left
-        Dim inter(frames * ch - 1) As Single
+        Dim interleaved(frames * ch - 1) As Single
         Dim idx As Integer = 0
         For i = 0 To frames - 1
-            inter(idx) = left(i) : idx += 1
-            If ch > 1 Then inter(idx) = right(i) : idx += 1
+            interleaved(idx) = left(i) : idx += 1
+            If ch > 1 Then interleaved(idx) = right(i) : idx += 1
             ' Channels past the second stay silent, so each frame keeps its own slots.
             idx = (i + 1) * ch
         Next
         Try
             ' TryAdd without a timeout never blocks the audio thread.
-            If Not q.TryAdd(inter) Then Interlocked.Increment(_drops)
+            If Not q.TryAdd(interleaved) Then Interlocked.Increment(_drops)
         Catch ex As InvalidOperationException
         End Try
     End Sub
