@@ -52,8 +52,7 @@ Public Class VstEditorHost
         If _effect IsNot Nothing Then
             Dim host = GetHost()
             If host IsNot Nothing Then
-                Dim ok = host.OpenEditor(_hwnd)
-                If ok Then
+                If host.OpenEditor(_hwnd) Then
                     Dim w As Integer = 0, h As Integer = 0
                     ' A reported size is used only when both sides are positive; otherwise the
                     ' default stays and the window is not resized.

@@ -88,8 +88,8 @@ Friend Partial Class VstPluginHost
             _debugQueue.Enqueue(line)
             ' Trim queue
             While _debugQueue.Count > MaxDebugLines
-                Dim tmp As String = Nothing
-                _debugQueue.TryDequeue(tmp)
+                Dim dropped As String = Nothing
+                _debugQueue.TryDequeue(dropped)
             End While
             QueueFlush()
         End If
@@ -129,13 +129,13 @@ Friend Partial Class VstPluginHost
         _pendingFlush = False
 
         Dim localItems As New List(Of String)
-        Dim tmp As String = Nothing
-        While _debugQueue.TryDequeue(tmp)
-            localItems.Add(tmp)
+        Dim item As String = Nothing
+        While _debugQueue.TryDequeue(item)
+            localItems.Add(item)
         End While
 
-        For Each li In localItems
-            _debugUi.Add(li)
+        For Each line In localItems
+            _debugUi.Add(line)
         Next
 
         While _debugUi.Count > MaxDebugLines
@@ -230,7 +230,7 @@ Friend Partial Class VstPluginHost
 
             ' Reflect interfaces implemented by the Commands object before caching It Gets cannot be invoked
             Try
-                Dim ifaces = _cmd.GetType().GetInterfaces().Select(Function(i2) i2.Name).ToArray()
+                Dim ifaces = _cmd.GetType().GetInterfaces().Select(Function(iface) iface.Name).ToArray()
                 AddDebug("Implements interfaces: " & String.Join(",", ifaces))
             Catch
                 ' ignore reflection dump issues
@@ -241,20 +241,20 @@ Friend Partial Class VstPluginHost
                 ' PluginInfo is read from the stub, not from Commands. A missing property yields
                 ' Nothing, which CInt turns into 0. Zero counts are filled in later: parameters
                 ' via GetParameterCount, channels by the defaults in SetupBuffers.
-                Dim piStub = _stub.GetType().GetProperty("PluginInfo", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
+                Dim pluginInfoProp = _stub.GetType().GetProperty("PluginInfo", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
                 ' VSTPluginContext has another way of getting the properties
                 ' The issue is that you cant use Getter Setter Methods because Type is set in Stub and not in Command
                 ' Commands implements the type for the info
-                Dim piObj = If(piStub Is Nothing, Nothing, piStub.GetValue(_stub))
-                If piObj IsNot Nothing Then
+                Dim pluginInfo = If(pluginInfoProp Is Nothing, Nothing, pluginInfoProp.GetValue(_stub))
+                If pluginInfo IsNot Nothing Then
                     ' VSTPluginInfo
-                    _paramCount = CInt(piObj.GetType().GetProperty("ParameterCount")?.GetValue(piObj))
-                    _inChannels = CInt(piObj.GetType().GetProperty("AudioInputCount")?.GetValue(piObj))
-                    _outChannels = CInt(piObj.GetType().GetProperty("AudioOutputCount")?.GetValue(piObj))
+                    _paramCount = CInt(pluginInfo.GetType().GetProperty("ParameterCount")?.GetValue(pluginInfo))
+                    _inChannels = CInt(pluginInfo.GetType().GetProperty("AudioInputCount")?.GetValue(pluginInfo))
+                    _outChannels = CInt(pluginInfo.GetType().GetProperty("AudioOutputCount")?.GetValue(pluginInfo))
                     AddDebug($"PluginInfo: Params={_paramCount} InCh={_inChannels} OutCh={_outChannels}")
                 End If
-            Catch ex2 As Exception
-                AddDebug("PluginInfo ex: " & ex2.Message)
+            Catch ex As Exception
+                AddDebug("PluginInfo ex: " & ex.Message)
             End Try
 
             ' Order matters here. Methods are cached, then the plugin is opened, given its rate
@@ -367,8 +367,7 @@ Friend Partial Class VstPluginHost
         Dim prop = manager.GetType().GetProperty("Buffers", BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
         If prop IsNot Nothing Then
             Try
-                Dim val = prop.GetValue(manager)
-                Dim arr = ToArrayObject(val)
+                Dim arr = ToArrayObject(prop.GetValue(manager))
                 If arr IsNot Nothing Then Return arr
             Catch ex As Exception
                 AddDebug("GetBuffersArray ex: " & ex.Message)
@@ -409,7 +408,7 @@ Friend Partial Class VstPluginHost
     Private Sub CacheMethods()
         If _cmd Is Nothing Then Return
         Dim t = _cmd.GetType()
-        ' Bug check continue --> List all methods on Commands
+        ' List all methods on Commands
         Dim allMethods = t.GetMethods(BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic)
         AddDebug("Commands method count: " & allMethods.Length)
 
@@ -494,7 +493,6 @@ Friend Partial Class VstPluginHost
         SetupBuffers()
     End Sub
 
-    ' Update Values & Variables Here
     Private _pluginBlockSize As Integer = 0
     Private _passThroughBlocks As Integer = 0
     Private _lastProcessMethodWasPrecision As Boolean = False
@@ -547,12 +545,12 @@ Friend Partial Class VstPluginHost
                 Dim diffSum As Double = 0.0
                 Dim signalSum As Double = 0.0
 
-                Dim outArrAuto As Single() = outBufs(0)
-                For i2 As Integer = consumed To consumed + thisFrames - 1
-                    Dim iSample As Single = inBufs(0)(i2)
-                    Dim oSample As Single = outArrAuto(i2)
-                    diffSum += Math.Abs(oSample - iSample)
-                    signalSum += Math.Abs(iSample)
+                Dim outSamples As Single() = outBufs(0)
+                For i As Integer = consumed To consumed + thisFrames - 1
+                    Dim inSample As Single = inBufs(0)(i)
+                    Dim outSample As Single = outSamples(i)
+                    diffSum += Math.Abs(outSample - inSample)
+                    signalSum += Math.Abs(inSample)
                 Next
 
                 ' consider pass through if relative diff is tiny vs signal
@@ -584,11 +582,6 @@ Friend Partial Class VstPluginHost
 
         Return
     End Sub
-
-
-    ' Keep VST business processing separate from main business processing
-    ' We want to make these independent of anything
-    ' Ensure have methods to route audio and then processing independent of any main business processing
 
 
     Private Sub CopyChannelIntoBufferSegment(bufferObj As Object, src() As Single, srcOffset As Integer, count As Integer, pluginBlock As Integer)
@@ -753,9 +746,9 @@ Friend Partial Class VstPluginHost
         ' False result counts as failure, and so does Nothing from a method that returns a value,
         ' which is how SafeCall reports an exception.
         If _editorOpen OrElse _miEditorOpen Is Nothing Then Return False
-        Dim obj = SafeCall(_miEditorOpen, parentHwnd)
-        Dim success As Boolean = obj IsNot Nothing OrElse _miEditorOpen.ReturnType Is GetType(Void)
-        If TypeOf obj Is Boolean Then success = CBool(obj)
+        Dim result = SafeCall(_miEditorOpen, parentHwnd)
+        Dim success As Boolean = result IsNot Nothing OrElse _miEditorOpen.ReturnType Is GetType(Void)
+        If TypeOf result Is Boolean Then success = CBool(result)
         If success Then _editorOpen = True
         Return success
     End Function
