@@ -70,11 +70,7 @@ Partial Public Class MainViewModel
             Case "Podcast / Clean Vocal"
                 AddEffect(New HighPassEffect() With {.CutoffHz = 80}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
-                ' HighGainDb takes MaxIntensity instead of a literal. Several presets use
-                ' MaxIntensity for EQ gains and MinIntensity for chorus feedback, delay and reverb
-                ' wet, saturation mix and humanize. Changing either constant retunes all of those
-                ' presets at once.
-                AddEffect(New EqualizerEffect() With {.LowGainDb = 0, .MidGainDb = 0, .HighGainDb = MaxIntensity, .LowFreq = 120, .MidFreq = 1200, .HighFreq = 6000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 0, .MidGainDb = 0, .HighGainDb = 1.5, .LowFreq = 120, .MidFreq = 1200, .HighFreq = 6000}, "Equalizer", False)
                 AddEffect(New DeEsserEffect() With {.ThresholdDb = -35, .Ratio = 6, .MaxReductionDb = -10, .LowFreqHz = 4500, .HighFreqHz = 10000}, "De-Esser", False)
                 ' With Ratio 3 above -18 dB, a -9 dB peak sits 9 dB over the threshold and comes
                 ' out 3 dB over, at -15 dB. MakeupDb 3 then lifts it to -12 dB, still under the
@@ -98,9 +94,9 @@ Partial Public Class MainViewModel
             Case "Pop Vocal Tight"
                 AddEffect(New HighPassEffect() With {.CutoffHz = 90}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = -0.5, .MidGainDb = MaxIntensity, .HighGainDb = 3, .LowFreq = 120, .MidFreq = 1800, .HighFreq = 8000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = -0.5, .MidGainDb = 1.5, .HighGainDb = 3, .LowFreq = 120, .MidFreq = 1800, .HighFreq = 8000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 4.5, .AttackMs = 3, .ReleaseMs = 90, .MakeupDb = 4}, "Compressor", False)
-                AddEffect(New ChorusEffect() With {.RateHz = 0.8, .DepthMs = 4, .DelayMs = 8, .Wet = 0.15, .Dry = 1, .Feedback = MinIntensity, .Width = 0.6}, "Chorus", False)
+                AddEffect(New ChorusEffect() With {.RateHz = 0.8, .DepthMs = 4, .DelayMs = 8, .Wet = 0.15, .Dry = 1, .Feedback = 0.1, .Width = 0.6}, "Chorus", False)
                 AddEffect(New DelayEffect() With {.TimeMs = 280, .Feedback = 0.25, .Wet = 0.12, .Dry = 1, .PingPong = True}, "Delay", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.45, .Damping = 0.35, .Wet = 0.18, .Dry = 1, .Width = 0.8}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)
@@ -131,11 +127,10 @@ Partial Public Class MainViewModel
                 AddEffect(New HighPassEffect() With {.CutoffHz = 100}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
                 ' Scale and PitchQuality are not set here, so they keep AutoTuneEffect's defaults.
-                ' Only the four chromatic presets set them explicitly. Humanize is MinIntensity,
-                ' so changing that constant changes this preset too.
-                AddEffect(New AutoTuneEffect() With {.Amount = 0.9, .SpeedMs = 15, .ToleranceCents = 4, .Humanize = MinIntensity}, "AutoTune", False)
+                ' Only the four chromatic presets set them explicitly.
+                AddEffect(New AutoTuneEffect() With {.Amount = 0.9, .SpeedMs = 15, .ToleranceCents = 4, .Humanize = 0.1}, "AutoTune", False)
                 AddEffect(New DistortionEffect() With {.DriveDb = 8, .OutputDb = -4, .Mix = 0.5, .ToneHz = 12000}, "Saturation", False)
-                AddEffect(New ChorusEffect() With {.RateHz = 1, .DepthMs = 6, .DelayMs = 8, .Wet = 0.25, .Dry = 1, .Feedback = MinIntensity, .Width = 0.8}, "Chorus", False)
+                AddEffect(New ChorusEffect() With {.RateHz = 1, .DepthMs = 6, .DelayMs = 8, .Wet = 0.25, .Dry = 1, .Feedback = 0.1, .Width = 0.8}, "Chorus", False)
                 AddEffect(New DelayEffect() With {.TimeMs = 320, .Feedback = 0.35, .Wet = 0.22, .Dry = 1, .PingPong = True}, "Delay", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.6, .Damping = 0.4, .Wet = 0.22, .Dry = 1, .Width = 0.9}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)
@@ -143,7 +138,7 @@ Partial Public Class MainViewModel
             Case "Acoustic Warm"
                 AddEffect(New HighPassEffect() With {.CutoffHz = 70}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = -1, .HighGainDb = MaxIntensity, .LowFreq = 100, .MidFreq = 800, .HighFreq = 7000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = -1, .HighGainDb = 1.5, .LowFreq = 100, .MidFreq = 800, .HighFreq = 7000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -18, .Ratio = 2.5, .AttackMs = 10, .ReleaseMs = 120, .MakeupDb = 2}, "Compressor", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.4, .Damping = 0.3, .Wet = 0.15, .Dry = 1, .Width = 0.7}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)
@@ -204,7 +199,7 @@ Partial Public Class MainViewModel
                 AddEffect(New HighPassEffect() With {.CutoffHz = 100}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
                 AddEffect(New AutoTuneEffect() With {.Amount = 0.6, .SpeedMs = 40, .ToleranceCents = 7, .Humanize = 0.4}, "AutoTune", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = 0.5, .MidGainDb = MaxIntensity, .HighGainDb = 2, .LowFreq = 120, .MidFreq = 1000, .HighFreq = 9000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 0.5, .MidGainDb = 1.5, .HighGainDb = 2, .LowFreq = 120, .MidFreq = 1000, .HighFreq = 9000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 3.5, .AttackMs = 6, .ReleaseMs = 120, .MakeupDb = 4}, "Compressor", False)
                 AddEffect(New DelayEffect() With {.TimeMs = 320, .Feedback = 0.28, .Wet = 0.16, .Dry = 1, .PingPong = True}, "Delay", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.5, .Damping = 0.35, .Wet = 0.2, .Dry = 1, .Width = 0.85}, "Reverb", False)
@@ -276,7 +271,7 @@ Partial Public Class MainViewModel
                 AddEffect(New AutoTuneEffect() With {.Scale = "Chromatic", .Amount = 1, .SpeedMs = 1, .ToleranceCents = 0, .Humanize = 0, .PitchQuality = AutoTuneEffect.PitchMode.LowLatency}, "AutoTune", False).IsExpanded = True
                 AddEffect(New EqualizerEffect() With {.LowGainDb = -1.5, .MidGainDb = 0.5, .HighGainDb = 3.5, .LowFreq = 150, .MidFreq = 1500, .HighFreq = 10000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 4, .AttackMs = 3, .ReleaseMs = 90, .MakeupDb = 5.5}, "Compressor", False)
-                AddEffect(New ChorusEffect() With {.RateHz = 0.8, .DepthMs = 4, .DelayMs = 8, .Wet = 0.18, .Dry = 1, .Feedback = MinIntensity, .Width = 0.8}, "Chorus", False)
+                AddEffect(New ChorusEffect() With {.RateHz = 0.8, .DepthMs = 4, .DelayMs = 8, .Wet = 0.18, .Dry = 1, .Feedback = 0.1, .Width = 0.8}, "Chorus", False)
                 ' 375 ms is one beat at 60000 / 375 = 160 BPM. The 480 ms delay in Dream Echo is
                 ' one beat at 125 BPM, and 320 ms is one beat at 187.5 BPM.
                 AddEffect(New DelayEffect() With {.TimeMs = 375, .Feedback = 0.25, .Wet = 0.18, .Dry = 1, .PingPong = True}, "Delay", False)
@@ -300,7 +295,7 @@ Partial Public Class MainViewModel
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -24, .Ratio = 5, .AttackMs = 5, .ReleaseMs = 100, .MakeupDb = 5}, "Compressor", False)
                 AddEffect(New DistortionEffect() With {.DriveDb = 6, .OutputDb = -3, .Mix = 0.25, .ToneHz = 9000}, "Saturation", False)
                 AddEffect(New DoublerEffect() With {.Voices = 2, .DelayMs = 18, .DetuneCents = 8, .Width = 1.0, .Wet = 0.55}, "Doubler", False)
-                AddEffect(New DelayEffect() With {.TimeMs = 140, .Feedback = 0.12, .Wet = MinIntensity, .Dry = 1, .PingPong = False}, "Delay", False)
+                AddEffect(New DelayEffect() With {.TimeMs = 140, .Feedback = 0.12, .Wet = 0.1, .Dry = 1, .PingPong = False}, "Delay", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.55, .Damping = 0.35, .Wet = 0.22, .Dry = 1, .Width = 0.9, .PreDelayMs = 18}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -0.8, .ReleaseMs = 120}, "Limiter", False)
                 MasterOut.GainDb = 0
@@ -323,7 +318,7 @@ Partial Public Class MainViewModel
                 AddEffect(New EqualizerEffect() With {.LowGainDb = -1, .MidGainDb = 0.5, .HighGainDb = 2, .LowFreq = 150, .MidFreq = 2500, .HighFreq = 10000}, "Equalizer", False)
                 AddEffect(New DeEsserEffect() With {.ThresholdDb = -28}, "De-Esser", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -20, .Ratio = 2.5, .AttackMs = 8, .ReleaseMs = 120, .MakeupDb = 2}, "Compressor", False)
-                AddEffect(New ReverbEffect() With {.RoomSize = 0.3, .Damping = 0.5, .Wet = MinIntensity, .Dry = 1, .Width = 0.7, .PreDelayMs = 10}, "Reverb", False)
+                AddEffect(New ReverbEffect() With {.RoomSize = 0.3, .Damping = 0.5, .Wet = 0.1, .Dry = 1, .Width = 0.7, .PreDelayMs = 10}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)
                 MasterOut.GainDb = 0
             Case "Streamer Talk"
@@ -332,7 +327,7 @@ Partial Public Class MainViewModel
                 ' NoiseReductionEffect settings; the rest use its defaults. Only ThresholdDb and
                 ' Ratio are changed, and this preset adds no reverb, delay or modulation stage.
                 AddEffect(New NoiseReductionEffect() With {.ThresholdDb = -45, .Ratio = 3}, "Noise Reduction", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = 2, .HighGainDb = MaxIntensity, .LowFreq = 120, .MidFreq = 2800, .HighFreq = 9000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = 2, .HighGainDb = 1.5, .LowFreq = 120, .MidFreq = 2800, .HighFreq = 9000}, "Equalizer", False)
                 AddEffect(New DeEsserEffect() With {.ThresholdDb = -30}, "De-Esser", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -24, .Ratio = 4, .AttackMs = 3, .ReleaseMs = 80, .MakeupDb = 7}, "Compressor", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 100}, "Limiter", False)
@@ -340,9 +335,9 @@ Partial Public Class MainViewModel
             Case "Jazz Lounge"
                 AddEffect(New HighPassEffect() With {.CutoffHz = 70}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = MaxIntensity, .MidGainDb = -1, .HighGainDb = -1, .LowFreq = 120, .MidFreq = 1500, .HighFreq = 7000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 1.5, .MidGainDb = -1, .HighGainDb = -1, .LowFreq = 120, .MidFreq = 1500, .HighFreq = 7000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -18, .Ratio = 2, .AttackMs = 15, .ReleaseMs = 180, .MakeupDb = 2}, "Compressor", False)
-                AddEffect(New DistortionEffect() With {.DriveDb = 3, .OutputDb = -1, .Mix = MinIntensity, .ToneHz = 7000}, "Saturation", False)
+                AddEffect(New DistortionEffect() With {.DriveDb = 3, .OutputDb = -1, .Mix = 0.1, .ToneHz = 7000}, "Saturation", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.4, .Damping = 0.6, .Wet = 0.2, .Dry = 1, .Width = 0.7, .PreDelayMs = 15}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 140}, "Limiter", False)
                 MasterOut.GainDb = 0
@@ -353,7 +348,7 @@ Partial Public Class MainViewModel
                 AddEffect(New DeEsserEffect() With {.ThresholdDb = -30}, "De-Esser", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 3.5, .AttackMs = 6, .ReleaseMs = 120, .MakeupDb = 4}, "Compressor", False)
                 AddEffect(New DoublerEffect() With {.Voices = 2, .DelayMs = 18, .DetuneCents = 6, .Width = 0.7, .Wet = 0.3}, "Doubler", False)
-                AddEffect(New ChorusEffect() With {.RateHz = 0.5, .DepthMs = 3, .DelayMs = 10, .Wet = MinIntensity, .Dry = 1, .Feedback = 0.05, .Width = 0.8}, "Chorus", False)
+                AddEffect(New ChorusEffect() With {.RateHz = 0.5, .DepthMs = 3, .DelayMs = 10, .Wet = 0.1, .Dry = 1, .Feedback = 0.05, .Width = 0.8}, "Chorus", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.45, .Damping = 0.2, .Wet = 0.22, .Dry = 1, .Width = 0.9, .PreDelayMs = 25}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)
                 MasterOut.GainDb = 0
@@ -372,7 +367,7 @@ Partial Public Class MainViewModel
             Case "Soul Plate"
                 AddEffect(New HighPassEffect() With {.CutoffHz = 80}, "High Pass", False)
                 AddEffect(New NoiseReductionEffect(), "Noise Reduction", False)
-                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = 1, .HighGainDb = MaxIntensity, .LowFreq = 150, .MidFreq = 1000, .HighFreq = 8000}, "Equalizer", False)
+                AddEffect(New EqualizerEffect() With {.LowGainDb = 1, .MidGainDb = 1, .HighGainDb = 1.5, .LowFreq = 150, .MidFreq = 1000, .HighFreq = 8000}, "Equalizer", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -20, .Ratio = 3, .AttackMs = 10, .ReleaseMs = 150, .MakeupDb = 3}, "Compressor", False)
                 AddEffect(New DistortionEffect() With {.DriveDb = 4, .OutputDb = -2, .Mix = 0.15, .ToneHz = 9000}, "Saturation", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.55, .Damping = 0.25, .Wet = 0.26, .Dry = 1, .Width = 0.85, .PreDelayMs = 30}, "Reverb", False)
@@ -384,8 +379,8 @@ Partial Public Class MainViewModel
                 AddEffect(New EqualizerEffect() With {.LowGainDb = -2, .MidGainDb = 4, .HighGainDb = 2, .LowFreq = 200, .MidFreq = 2000, .HighFreq = 6000}, "Equalizer", False)
                 AddEffect(New DistortionEffect() With {.DriveDb = 14, .OutputDb = -8, .Mix = 0.45, .ToneHz = 6500}, "Saturation", False)
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 6, .AttackMs = 2, .ReleaseMs = 70, .MakeupDb = 5}, "Compressor", False)
-                AddEffect(New DelayEffect() With {.TimeMs = 90, .Feedback = MinIntensity, .Wet = 0.12, .Dry = 1, .PingPong = False}, "Delay", False)
-                AddEffect(New ReverbEffect() With {.RoomSize = 0.25, .Damping = 0.5, .Wet = MinIntensity, .Dry = 1, .Width = 0.6, .PreDelayMs = 5}, "Reverb", False)
+                AddEffect(New DelayEffect() With {.TimeMs = 90, .Feedback = 0.1, .Wet = 0.12, .Dry = 1, .PingPong = False}, "Delay", False)
+                AddEffect(New ReverbEffect() With {.RoomSize = 0.25, .Damping = 0.5, .Wet = 0.1, .Dry = 1, .Width = 0.6, .PreDelayMs = 5}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 100}, "Limiter", False)
                 MasterOut.GainDb = 0
             Case "Robot Whisper"
@@ -394,7 +389,7 @@ Partial Public Class MainViewModel
                 AddEffect(New AutoTuneEffect() With {.Scale = "Chromatic", .Amount = 1, .SpeedMs = 1, .ToleranceCents = 0, .Humanize = 0, .PitchQuality = AutoTuneEffect.PitchMode.LowLatency}, "AutoTune", False).IsExpanded = True
                 AddEffect(New CompressorEffect() With {.ThresholdDb = -22, .Ratio = 4, .AttackMs = 4, .ReleaseMs = 100, .MakeupDb = 6.5}, "Compressor", False)
                 AddEffect(New VocoderEffect() With {.Mix = 0.8, .Bands = 24, .StereoWidth = 0.6}, "Vocoder", False)
-                AddEffect(New ChorusEffect() With {.RateHz = 0.7, .DepthMs = 4, .DelayMs = 10, .Wet = 0.15, .Dry = 1, .Feedback = MinIntensity, .Width = 0.9}, "Chorus", False)
+                AddEffect(New ChorusEffect() With {.RateHz = 0.7, .DepthMs = 4, .DelayMs = 10, .Wet = 0.15, .Dry = 1, .Feedback = 0.1, .Width = 0.9}, "Chorus", False)
                 AddEffect(New DelayEffect() With {.TimeMs = 300, .Feedback = 0.25, .Wet = 0.15, .Dry = 1, .PingPong = True}, "Delay", False)
                 AddEffect(New ReverbEffect() With {.RoomSize = 0.5, .Damping = 0.3, .Wet = 0.2, .Dry = 1, .Width = 0.9, .PreDelayMs = 20}, "Reverb", False)
                 AddEffect(New LimiterEffect() With {.CeilingDb = -1, .ReleaseMs = 120}, "Limiter", False)

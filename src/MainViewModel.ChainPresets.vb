@@ -8,8 +8,6 @@ Imports System.Windows.Threading
 Partial Public Class MainViewModel
     Implements INotifyPropertyChanged
 
-    ' --- Backing track ---
-
     ' --- Intensity (one control: how hard effects lean on the vocal) ----
     Public Const MinIntensity As Single = 0.1F
     Public Const MaxIntensity As Single = 1.5F
@@ -86,13 +84,13 @@ Partial Public Class MainViewModel
             If vstFx IsNot Nothing AndAlso Not String.IsNullOrWhiteSpace(vstFx.PluginPath) AndAlso
                File.Exists(vstFx.PluginPath) Then
                 vstFx.Reload(vstFx.PluginPath)
-                Dim rawP As Object = Nothing
+                Dim rawVstParams As Object = Nothing
                 If ep.Parameters IsNot Nothing AndAlso
-                   ep.Parameters.TryGetValue(VstParamsKey, rawP) Then
+                   ep.Parameters.TryGetValue(VstParamsKey, rawVstParams) Then
                     ' Built in memory; the dictionary survives in-process.
-                    Dim readable = TryCast(rawP, Dictionary(Of String, Single))
-                    If readable IsNot Nothing Then
-                        For Each kv In readable
+                    Dim valuesByIndex = TryCast(rawVstParams, Dictionary(Of String, Single))
+                    If valuesByIndex IsNot Nothing Then
+                        For Each kv In valuesByIndex
                             Dim idx As Integer
                             If Integer.TryParse(kv.Key, NumberStyles.Integer,
                                                 CultureInfo.InvariantCulture, idx) Then
@@ -104,8 +102,8 @@ Partial Public Class MainViewModel
                             End If
                         Next
                         ' Arrived from JSON: each value is a JsonElement.
-                    ElseIf TypeOf rawP Is JsonElement Then
-                        Dim je = DirectCast(rawP, JsonElement)
+                    ElseIf TypeOf rawVstParams Is JsonElement Then
+                        Dim je = DirectCast(rawVstParams, JsonElement)
                         If je.ValueKind = JsonValueKind.Object Then
                             For Each jp In je.EnumerateObject()
                                 Dim idx As Integer

@@ -468,16 +468,16 @@ Partial Public Class MainViewModel
         SyncMonitorDevices()
     End Sub
 
-    Private Sub OnDefaultDeviceChanged(df As DataFlow, rl As Role, id As String)
+    Private Sub OnDefaultDeviceChanged(flow As DataFlow, deviceRole As Role, id As String)
         RefreshDevices()
         ' Input follows the Communications default. Output follows the Multimedia default, but
         ' only while the current output is not a virtual cable.
-        If df = DataFlow.Capture AndAlso rl = Role.Communications Then
+        If flow = DataFlow.Capture AndAlso deviceRole = Role.Communications Then
             Dim d = InputDevices.FirstOrDefault(Function(x) x.Id = id)
             ' Setting the selection goes through the setter, which restarts a running WASAPI
             ' engine.
             If d IsNot Nothing AndAlso d IsNot SelectedInputDevice Then SelectedInputDevice = d
-        ElseIf df = DataFlow.Render AndAlso rl = Role.Multimedia Then
+        ElseIf flow = DataFlow.Render AndAlso deviceRole = Role.Multimedia Then
             Dim d = OutputDevices.FirstOrDefault(Function(x) x.Id = id)
             If d IsNot Nothing AndAlso d IsNot SelectedOutputDevice AndAlso Not IsVirtualCable(SelectedOutputDevice) Then SelectedOutputDevice = d
         End If
@@ -494,7 +494,7 @@ Partial Public Class MainViewModel
         RefreshDevices()
         If affectsEngine AndAlso IsRunning Then RestartEngine()
     End Sub
-    Private Sub OnDeviceStateChanged(id As String, st As DeviceState)
+    Private Sub OnDeviceStateChanged(id As String, newState As DeviceState)
         RefreshDevices()
     End Sub
 

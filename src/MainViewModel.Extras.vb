@@ -645,8 +645,7 @@ Partial Public Class MainViewModel
         ' Hints are tried in list order, so an earlier hint wins even if its device comes later in
         ' the list.
         For Each hint In VirtualCableHints
-            Dim h = hint
-            Dim d = OutputDevices.FirstOrDefault(Function(o) o.Name IsNot Nothing AndAlso o.Name.IndexOf(h, StringComparison.OrdinalIgnoreCase) >= 0)
+            Dim d = OutputDevices.FirstOrDefault(Function(o) o.Name IsNot Nothing AndAlso o.Name.IndexOf(hint, StringComparison.OrdinalIgnoreCase) >= 0)
             If d IsNot Nothing Then Return d
         Next
         Return Nothing
@@ -737,7 +736,7 @@ Partial Public Class MainViewModel
         ' The detector is rebuilt whenever the sample rate changes, because the hop length and the
         ' pitch range depend on it. The hop is at least one sample.
         If _keyPitch Is Nothing OrElse _keyPitchRate <> e.SampleRate Then
-            Dim p As New CalleRix.YinPitchDetector()
+            Dim p As New YinPitchDetector()
             p.Configure(e.SampleRate, 70, 1100, 40)
             _keyPitchRate = e.SampleRate
             _keyHopSamples = Math.Max(1, CInt(e.SampleRate * KeyHopSeconds))

@@ -93,7 +93,7 @@ Partial Public Class MainViewModel
         ' Raised immediately, then again at Background priority once the current binding update
         ' has finished. Without an application only the immediate one happens.
         OnPropertyChanged(propertyName)
-        Dim app = TryCast(System.Windows.Application.Current, System.Windows.Application)
+        Dim app = System.Windows.Application.Current
         Dim dispatcher = app?.Dispatcher
         dispatcher?.BeginInvoke(DispatcherPriority.Background,
             New Action(Sub() OnPropertyChanged(propertyName)))
@@ -421,17 +421,17 @@ Partial Public Class MainViewModel
 
     Private Sub StepPedal(direction As Integer)
         ' Indexes of non-empty pedals, in Pedals order. Stepping skips empty slots.
-        Dim active = Pedals.Where(Function(p) Not p.IsEmpty).Select(Function(p) p.Index).ToList()
-        If active.Count = 0 Then Return
+        Dim nonEmpty = Pedals.Where(Function(p) Not p.IsEmpty).Select(Function(p) p.Index).ToList()
+        If nonEmpty.Count = 0 Then Return
         Dim cur = Pedals.FirstOrDefault(Function(p) p.IsActive)
         ' Advance from the active pedal; from none, continue off an empty slot
         ' so direction matters (-1 wraps to the last). Wrap either way.
-        Dim curPos = If(cur Is Nothing, If(direction > 0, -1, 0), active.IndexOf(cur.Index))
+        Dim curPos = If(cur Is Nothing, If(direction > 0, -1, 0), nonEmpty.IndexOf(cur.Index))
         ' VB Mod keeps the sign of the dividend, so Count is added before the second Mod to keep
         ' the index in 0..Count-1. With 3 non-empty pedals and curPos 0, stepping -1 gives (-1 Mod
         ' 3 + 3) Mod 3 = 2, the last one.
-        Dim pos = ((curPos + direction) Mod active.Count + active.Count) Mod active.Count
-        ActivatePedal(active(pos))
+        Dim pos = ((curPos + direction) Mod nonEmpty.Count + nonEmpty.Count) Mod nonEmpty.Count
+        ActivatePedal(nonEmpty(pos))
     End Sub
 
     Private Sub FlashMidiActivity()

@@ -222,24 +222,24 @@ Partial Public Class MainViewModel
         Get
             Dim sr = Math.Max(1, If(IsRunning, _engine.ActualSampleRate, SampleRate))
             Dim block = If(IsRunning, _engine.ActualBufferSize, BufferSize)
-            Dim one = 1000.0 * block / sr
-            Dim nextInput = If(UseAsio, one, CDbl(WasapiLatencyMs))
+            Dim blockMs = 1000.0 * block / sr
+            Dim nextInput = If(UseAsio, blockMs, CDbl(WasapiLatencyMs))
             ' Round trip is one output block, then the next input wait, then one processing block.
             ' For example, 256 frames at 48000 Hz is 5.33 ms per block, so ASIO gives about 16 ms.
-            Return one + nextInput + one
+            Return blockMs + nextInput + blockMs
         End Get
     End Property
 
     Private Function ChainLatencySamples(sr As Integer) As Long
-        Dim ms As Double = 0
+        Dim samples As Double = 0
         ' The accumulator holds samples, not milliseconds. The denoiser's milliseconds are
         ' converted here, and tuners add samples directly.
-        If NoiseRemovalEnabled Then ms += Denoiser.LatencyMs * sr / 1000.0
+        If NoiseRemovalEnabled Then samples += Denoiser.LatencyMs * sr / 1000.0
         For Each a In AutoTunes()
             ' Only active tuners with a nonzero amount add delay.
-            If Not a.Bypassed AndAlso a.Amount > 0.0F Then ms += a.LatencySamples
+            If Not a.Bypassed AndAlso a.Amount > 0.0F Then samples += a.LatencySamples
         Next
-        Return CLng(ms)
+        Return CLng(samples)
     End Function
 
     Public Function StartTake() As Boolean
